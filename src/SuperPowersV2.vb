@@ -1,0 +1,927 @@
+Imports GTA
+Imports GTA.Native
+Imports System.Windows.Forms
+Imports System.Drawing
+
+Public Class SuperPowersV2
+    Inherits GTA.Script
+
+    Dim bSON As Boolean = False
+    Dim bSON1 As Boolean = False
+    Dim bSON2 As Boolean = False
+    Dim bSON3 As Boolean = False
+    Dim bSON4 As Boolean = False
+
+    Dim PowersActivate, WantedActivate, hkFusRoDah, FireVehicle, Bikers, FlyActivate As Integer
+    Dim waitTime As Short = 500
+    Dim p1 As Ped = Nothing
+    Dim v1 As Vehicle = Nothing
+    Dim p2 As Ped = Nothing
+    Dim v2 As Vehicle = Nothing
+
+    Dim myFlyingVehicle As Vehicle = Nothing
+    Dim animSetFlight As AnimationSet
+    Dim PowerPunchAnim As AnimationSet
+    Dim SavedSkin As SkinTemplate = Player.Skin
+    Dim force As Double = 0.5
+    Dim effectAlpha As Double = 0
+    Dim Model_Name As String
+    Dim Group As Group = Player.Group
+    Dim bFlightModeOn As Boolean = False
+    Dim speed As Double = 1
+    Dim PedModel As Model = ReadIniString("Skin Name", "HotKeys", "none")
+    Dim aSet As New AnimationSet("melee_counters")
+    Dim iniFile As String = ".\Scripts\Super PowersV2.ini"
+    Private Sub msg(ByVal sMsg As String, ByVal time As Integer)
+        Native.Function.Call("PRINT_STRING_WITH_LITERAL_STRING_NOW", "STRING", sMsg, time, 1)
+    End Sub
+    Private Function ReadIniString(ByVal opt As String, ByVal cat As String, ByVal def As String) As String
+        If Settings.GetValueString(opt, cat, "") = "" Then Settings.SetValue(opt, cat, def)
+        Return Settings.GetValueString(opt, cat, def)
+    End Function
+    Sub New()
+        Interval = 10
+
+        If Settings.GetValueKey("Powers Activate", "HotKeys", Keys.KeyCode Or Keys.Modifiers) = (Keys.KeyCode Or Keys.Modifiers) Then Settings.SetValue("Powers Activate", "HotKeys", Keys.F5)
+        If Settings.GetValueKey("Never Wanted", "HotKeys", Keys.KeyCode Or Keys.Modifiers) = (Keys.KeyCode Or Keys.Modifiers) Then Settings.SetValue("Never Wanted", "HotKeys", Keys.F12)
+        If Settings.GetValueKey("Super Air", "HotKeys", Keys.KeyCode Or Keys.Modifiers) = (Keys.KeyCode Or Keys.Modifiers) Then Settings.SetValue("Super Air", "HotKeys", Keys.J)
+        If Settings.GetValueKey("Fire Vehicle", "HotKeys", Keys.KeyCode Or Keys.Modifiers) = (Keys.KeyCode Or Keys.Modifiers) Then Settings.SetValue("Fire Vehicle", "HotKeys", Keys.O)
+        If Settings.GetValueKey("Fly Activate", "HotKeys", Keys.KeyCode Or Keys.Modifiers) = (Keys.KeyCode Or Keys.Modifiers) Then Settings.SetValue("Fly Activate", "HotKeys", Keys.X)
+        If Settings.GetValueKey("Bikers", "HotKeys", Keys.KeyCode Or Keys.Modifiers) = (Keys.KeyCode Or Keys.Modifiers) Then Settings.SetValue("Bikers", "HotKeys", Keys.I)
+
+        Settings.Save()
+
+        PowersActivate = Settings.GetValueKey("Powers Activate", "HotKeys", Keys.F5)
+        WantedActivate = Settings.GetValueKey("Never Wanted", "HotKeys", Keys.F12)
+        hkFusRoDah = Settings.GetValueKey("Super Air", "HotKeys", Keys.J)
+        FireVehicle = Settings.GetValueKey("Fire Vehicle", "HotKeys", Keys.O)
+        FlyActivate = Settings.GetValueKey("Fly Activate", "HotKeys", Keys.X)
+        Bikers = Settings.GetValueKey("Bikers", "HotKeys", Keys.I)
+
+        BindKey(Settings.GetValueKey("Fire Punch", "HotKeys", Keys.G), AddressOf FirePunch)
+        BindKey(Settings.GetValueKey("Nitro", "HotKeys", Keys.N), AddressOf Nitro)
+        BindKey(Settings.GetValueKey("Explosion And Repair", "HotKeys", Keys.K), AddressOf ExplosionAndRepair)
+        BindKey(Settings.GetValueKey("Burn And Blast", "HotKeys", Keys.B), AddressOf Burn)
+        BindKey(Settings.GetValueKey("Spawn Bike", "HotKeys", Keys.L), AddressOf SpawnBike)
+
+        Player.Model = ReadIniString("Skin Name", "HotKeys", "none")
+        PedModel = ReadIniString("Skin Name", "HotKeys", "none")
+
+        PowerPunchAnim = New AnimationSet("parachute")
+        animSetFlight = New AnimationSet("parachute")
+        Native.Function.Call("request_anims", animSetFlight.Name)
+    End Sub
+    Private Sub Activate(ByVal sender As Object, ByVal e As GTA.KeyEventArgs) Handles Me.KeyDown
+        If (e.Key = PowersActivate) Then
+            bSON = Not bSON
+            If bSON Then
+                Player.Character.MakeProofTo(False, True, True, True, False)
+                Player.Model = ReadIniString("Skin Name", "HotKeys", "none")
+                World.AddExplosion(Player.Character.Position)
+                msg("Powers ON", 3000)
+            Else
+                Player.Skin.Template = SavedSkin
+                msg("Powers OFF", 3000)
+            End If
+        End If
+        If (bSON AndAlso e.Key = hkFusRoDah) Then
+            If (Not Player.Character.isDead() AndAlso Not Player.Character.isGettingUp() AndAlso Not Player.Character.isGettingIntoAVehicle()) Then
+                PlaySound(".\Scripts\SuperPowers\fdr1.wav")
+            End If
+        End If
+        If bSON Then
+            Dim p1 As Ped
+            Dim p2 As Ped
+            Select Case e.Key
+                Case Keys.Insert
+                    If Not (Group.MemberCount >= 3) Then
+                        p1 = World.CreatePed(PedModel, Player.Character.Position.Around(3), RelationshipGroup.Player)
+                        AddToGroup(p1)
+                    End If
+                Case Keys.Delete
+                    For Each p2 In Group
+                        p2.Weapons.RemoveAll()
+                        p2.Die()
+                        p2.NoLongerNeeded()
+                    Next p2
+                    Group.RemoveAllMembers()
+            End Select
+        End If
+        If (bSON AndAlso e.Key = WantedActivate) Then
+            bSON2 = Not bSON2
+            If bSON2 Then
+                msg("Never Wanted ON", 3000)
+            Else
+                msg("Never Wanted OFF", 3000)
+            End If
+        End If
+        If (bSON AndAlso e.Key = FireVehicle) Then
+            bSON3 = Not bSON3
+            If bSON3 Then
+                msg("FireVehicle ON", 3000)
+            Else
+                msg("FireVehicle OFF", 3000)
+            End If
+        End If
+        If bSON AndAlso e.Key = FlyActivate Then
+            If (Not Player.Character.isGettingUp() AndAlso Not Player.Character.isGettingIntoAVehicle() AndAlso Not Player.Character.isDead()) Then
+                bFlightModeOn = Not bFlightModeOn
+                If bFlightModeOn Then
+                    msg("Flight ON", 3000)
+                    myFlyingVehicle = World.CreateVehicle("faggio", Player.Character.Position.Around(20) + Vector3.WorldUp * 130)
+                    myFlyingVehicle.Visible = False
+                    myFlyingVehicle.CanBeDamaged = False
+                    myFlyingVehicle.CanBeVisiblyDamaged = False
+
+                    Player.Character.Task.ClearAllImmediately()
+                    myFlyingVehicle.MakeProofTo(True, True, True, False, True)
+                    myFlyingVehicle.Position = Player.Character.Position + Player.Character.Direction
+                    myFlyingVehicle.Rotation = Game.CurrentCamera.Rotation
+                    Player.Character.Animation.Play(animSetFlight, "full_brake_for_landing", 5, AnimationFlags.None Or AnimationFlags.Unknown05)
+                    Wait(100)
+                    If Player.Character.Animation.isPlaying(animSetFlight, "full_brake_for_landing") Then
+                        Player.Character.Task.WarpIntoVehicle(myFlyingVehicle, VehicleSeat.Driver)
+                    End If
+                    Wait(50)
+                    Player.Character.Animation.Play(animSetFlight, "full_brake_for_landing", 5, AnimationFlags.None Or AnimationFlags.Unknown05)
+                    myFlyingVehicle.ApplyForce(Vector3.WorldUp * 5)
+                    Wait(1000)
+                Else
+                    msg("Flight OFF", 3000)
+                    playLandAnim4()
+                    myFlyingVehicle.Delete()
+                End If
+            End If
+        End If
+        If bSON AndAlso e.Key = Bikers Then
+            bSON4 = Not bSON4
+            If bSON4 Then
+                p1 = World.CreatePed(PedModel, Player.Character.Position.Around(50))
+                v1 = World.CreateVehicle("NRG900", Player.Character.Position.Around(50))
+                Wait(100)
+                p2 = World.CreatePed(PedModel, Player.Character.Position.Around(50))
+                v2 = World.CreateVehicle("NRG900", Player.Character.Position.Around(50))
+                Wait(100)
+                p1.Task.WarpIntoVehicle(v1, VehicleSeat.Driver)
+                p2.Task.WarpIntoVehicle(v2, VehicleSeat.Driver)
+                Wait(100)
+                p1.AttachBlip()
+                p2.AttachBlip()
+                p1.Task.DriveTo(Player.Character.Position.Around(0), 50, False, True)
+                p1.Task.AlwaysKeepTask = True
+                p2.Task.DriveTo(Player.Character.Position.Around(0), 50, False, True)
+                p2.Task.AlwaysKeepTask = True
+                p1.CanBeKnockedOffBike = False
+                p2.CanBeKnockedOffBike = False
+                msg("Rider Exist", 3000)
+            Else
+                msg("Rider Not Exist", 3000)
+                p1.NoLongerNeeded()
+                v1.NoLongerNeeded()
+                p2.NoLongerNeeded()
+                v2.NoLongerNeeded()
+                Wait(2000)
+                p1.Delete()
+                v1.Delete()
+                p2.Delete()
+                v2.Delete()
+            End If
+        End If
+    End Sub
+    Private Sub Health_Tick(ByVal sender As Object, ByVal e As EventArgs) Handles MyBase.Tick
+        If bSON Then
+            Player.Model = ReadIniString("Skin Name", "HotKeys", "none")
+            Player.Character.MakeProofTo(False, True, True, True, False)
+            If Player.Character.Health < 100 Or Player.Character.Armor < 100 Then
+                Player.Character.Health += 99
+                Player.Character.Armor += 1
+            End If
+        Else
+            Player.Character.MakeProofTo(False, False, False, False, False)
+            Player.Skin.Template = SavedSkin
+        End If
+    End Sub
+    Private Sub AmmoAndCarHealthAndOthers_Tick(ByVal sender As Object, ByVal e As EventArgs) Handles Me.Tick
+        If bSON AndAlso Exists(Player.Character.CurrentVehicle) Then Player.Character.CurrentVehicle.MakeProofTo(True, True, True, True, True)
+        If bSON AndAlso Exists(Player.Character.CurrentVehicle) Then Player.Character.CurrentVehicle.CanBeDamaged = False
+        If bSON AndAlso Exists(Player.Character.CurrentVehicle) Then Player.Character.CurrentVehicle.CanBeVisiblyDamaged = False
+        If bSON Then Player.Character.Accuracy = 999
+        If bSON Then Player.Character.WillFlyThroughWindscreen = False
+        If bSON AndAlso Player.WantedLevel > 2 Then Player.WantedLevel = 6
+        If bSON Then
+            Game.DisableMaxAmmoLimit = True
+            With Player.Character
+                .Weapons.BarettaShotgun.Ammo = 30000
+                .Weapons.Grenades.Ammo = 30000
+                .Weapons.DesertEagle.Ammo = 30000
+                .Weapons.Knife.Ammo = 1
+                .Weapons.MP5.Ammo = 30000
+                .Weapons.AssaultRifle_M4.Ammo = 30000
+                .Weapons.SniperRifle_M40A1.Ammo = 30000
+                .Weapons.RocketLauncher.Ammo = 30000
+            End With
+        Else
+            Game.DisableMaxAmmoLimit = False
+        End If
+    End Sub
+    Private Sub ExplosionAndRepair()
+        If bSON Then
+            World.AddExplosion(Player.Character.Position)
+            If Exists(Player.Character.CurrentVehicle) Then Player.Character.CurrentVehicle.Repair()
+        End If
+    End Sub
+    Private Sub Nitro()
+        If bSON Then
+            If Exists(Player.Character.CurrentVehicle) AndAlso Player.Character.CurrentVehicle Is myFlyingVehicle Then Return
+            If Exists(Player.Character.CurrentVehicle) Then Player.Character.CurrentVehicle.Speed += 15
+            If Exists(Player.Character.CurrentVehicle) Then World.AddExplosion(Player.Character.Position, ExplosionType.Molotov, 2, False, False)
+        End If
+    End Sub
+    Private Sub WantedLevel_Tick(ByVal sender As Object, ByVal e As EventArgs) Handles Me.Tick
+        If bSON2 Then
+            If (Player.WantedLevel > 0) Then Player.WantedLevel -= 6
+        Else
+            Player.WantedLevel += 0
+        End If
+    End Sub
+    Private Sub AddToGroup(ByVal p As Ped)
+        If Not Exists(p) Then Return
+        If Group.isMember(p) Then Return
+        p.CurrentRoom = Player.Character.CurrentRoom
+        p.WillDoDrivebys = True
+        p.PriorityTargetForEnemies = True
+        p.DuckWhenAimedAtByGroupMember = False
+        p.SetPathfinding(True, True, True)
+        p.AlwaysDiesOnLowHealth = True
+        p.Accuracy = 100
+        p.MakeProofTo(True, True, True, True, True)
+        Dim w As Weapon = Player.Character.Weapons.Current
+        p.Weapons(w).Ammo = 30000
+        p.Weapons.MP5.Ammo = 30000
+        p.Weapons.Select(w)
+        p.RelationshipGroup = RelationshipGroup.Player
+        p.ChangeRelationship(RelationshipGroup.Player, Relationship.Companion)
+        p.CantBeDamagedByRelationshipGroup(RelationshipGroup.Player, True)
+        Group.AddMember(p)
+        Game.DisplayText(Group.MemberCount & " Duplicate")
+    End Sub
+    Private Sub SuperAir(ByVal sender As Object, ByVal e As GTA.KeyEventArgs) Handles Me.KeyUp
+        If (bSON AndAlso e.Key = hkFusRoDah) Then
+            If (Not Player.Character.isDead() AndAlso Not Player.Character.isGettingUp() AndAlso Not Player.Character.isGettingIntoAVehicle()) Then
+                Dim dmg As Double
+                Dim v2 As Vehicle = Player.Character.CurrentVehicle
+                Dim radius As Double = 15 + force
+                dmg = 0
+
+                Dim objects() As [Object] = World.GetAllObjects()
+                Dim foward As Vector3 = Game.CurrentCamera.Direction
+                Dim ViewFrontPoint As Vector3 = Player.Character.Position + foward
+                Dim smashWindowNearPoint As Vector3 = Player.Character.Position + foward * 8
+                Dim smashWindowFarPoint As Vector3 = Player.Character.Position + foward * 20
+
+                If Exists(v2) Then
+                    Wait(waitTime)
+                    Native.Function.Call("BREAK_CAR_DOOR", v2, 4, False)
+                    Native.Function.Call("SMASH_CAR_WINDOW", v2, 0)
+                    Native.Function.Call("SMASH_CAR_WINDOW", v2, 1)
+                    Native.Function.Call("SMASH_CAR_WINDOW", v2, 2)
+                    Native.Function.Call("SMASH_CAR_WINDOW", v2, 3)
+                Else
+                    If Exists(Game.DefaultCamera) Then
+                        Player.Character.Heading = Game.CurrentCamera.Heading
+
+                        Player.Character.Animation.Play(aSet, "dodge_back", 1)
+                        Wait(1000)
+
+                        If Player.Character.isRagdoll Then Return
+
+                        PlaySound(".\Scripts\SuperPowers\fdr2.wav")
+                    End If
+                    foward = Player.Character.Direction
+                End If
+                PlaySound(".\Scripts\SuperPowers\fdr2.wav")
+                Dim effPos As Vector3 = Player.Character.Position
+                effPos += foward
+                Dim vehicles() As Vehicle = World.GetVehicles(effPos + foward * radius, radius)
+                Dim effect As Integer = Native.Function.Call(Of Integer)("START_PTFX_ON_PED_BONE", "bang_dusty", Player.Character, 0, 1.0, 0, 0, 0, 0, 1205, 1.0 * force)
+                effectAlpha = 100
+                Dim target As Ped = Nothing
+                Dim veh As Vehicle
+                Dim particulla As [Object]
+                Dim nearbyPed As Ped
+                Dim car As Vehicle
+                For Each veh In vehicles
+                    If (Exists(veh)) Then
+                        If (veh.Position.DistanceTo(ViewFrontPoint) <= 2) OrElse (veh.Position.DistanceTo(smashWindowNearPoint) <= 8) OrElse (veh.Position.DistanceTo(smashWindowFarPoint) <= 26) Then
+                            dmg = radius - effPos.DistanceTo(veh.Position)
+
+                            If dmg < 1 Then dmg = 1
+
+                            veh.ApplyForce(Vector3.WorldUp * 2 + foward * dmg, Vector3.WorldUp)
+
+                            If (effPos.DistanceTo(veh.Position) < 10) Then
+                                Native.Function.Call("SMASH_CAR_WINDOW", veh, 0)
+                                Native.Function.Call("SMASH_CAR_WINDOW", veh, 1)
+                                Native.Function.Call("SMASH_CAR_WINDOW", veh, 2)
+                                Native.Function.Call("SMASH_CAR_WINDOW", veh, 3)
+                                Native.Function.Call("BREAK_CAR_DOOR", veh, 0, False)
+                                Native.Function.Call("BREAK_CAR_DOOR", veh, 1, False)
+                                Native.Function.Call("BREAK_CAR_DOOR", veh, 2, False)
+                                Native.Function.Call("BREAK_CAR_DOOR", veh, 3, False)
+                                Native.Function.Call("BREAK_CAR_DOOR", veh, 4, False)
+                                Native.Function.Call("BREAK_CAR_DOOR", veh, 5, False)
+                            End If
+                            Native.Function.Call("SET_VEHICLE_EXPLODES_ON_HIGH_EXPLOSION_DAMAGE", veh, False)
+                            target = veh.GetPedOnSeat(VehicleSeat.Driver)
+                            If (Exists(target)) AndAlso target <> Player.Character Then
+                                target.Task.ClearAll()
+                                target.Task.CruiseWithVehicle(veh, 100)
+                            End If
+                        End If
+                    End If
+                Next veh
+                Dim peds() As Ped = World.GetPeds(effPos + foward * radius, radius)
+                For Each nearbyPed In peds
+                    If Exists(nearbyPed) AndAlso nearbyPed <> Player.Character AndAlso Not nearbyPed.isSittingInVehicle() Then
+                        If (nearbyPed.Position.DistanceTo(ViewFrontPoint) <= 6) OrElse (nearbyPed.Position.DistanceTo(smashWindowNearPoint) <= 8) OrElse (nearbyPed.Position.DistanceTo(smashWindowFarPoint) <= 26) Then
+                            nearbyPed.Task.ClearAll()
+                            nearbyPed.PreventRagdoll = False
+                            nearbyPed.Euphoria.BodyBalance.Start(5000)
+
+                            If (Exists(nearbyPed.CurrentVehicle)) Then
+                                nearbyPed.Task.ClearAll()
+                                nearbyPed.WillFlyThroughWindscreen = True
+                                Native.Function.Call("SET_PED_FORCE_FLY_THROUGH_WINDSCREEN", nearbyPed)
+                            End If
+                            dmg = radius - effPos.DistanceTo(nearbyPed.Position)
+
+                            If dmg < 1 Then dmg = 1
+
+                            nearbyPed.Velocity += (Vector3.WorldUp / 4 + foward) * dmg
+                            nearbyPed.ApplyForce(Vector3.WorldUp, Vector3.WorldUp)
+                            nearbyPed.Task.FleeFromChar(Player.Character, False, 5000)
+                        End If
+                    End If
+                Next nearbyPed
+                For Each particulla In objects
+                    If Exists(particulla) Then
+                        If (particulla.Position.DistanceTo(effPos + foward * radius) < radius) Then
+                            If Native.Function.Call(Of Boolean)("IS_OBJECT_ON_SCREEN", particulla) Then
+                                dmg = radius - effPos.DistanceTo(particulla.Position)
+
+                                If dmg < 1 Then dmg = 1
+
+                                particulla.Detach()
+                                particulla.ApplyForce(Vector3.WorldUp * 2 + foward * dmg, Vector3.WorldUp)
+                            End If
+                        End If
+                    End If
+                Next particulla
+                Wait(200)
+                For Each nearbyPed In peds
+                    If Exists(nearbyPed) AndAlso nearbyPed <> Player.Character AndAlso Not nearbyPed.isSittingInVehicle() Then
+                        If (nearbyPed.Position.DistanceTo(ViewFrontPoint) <= 6) OrElse (nearbyPed.Position.DistanceTo(smashWindowNearPoint) <= 8) OrElse (nearbyPed.Position.DistanceTo(smashWindowFarPoint) <= 26) Then
+                            If Not nearbyPed.isRagdoll Then nearbyPed.Die()
+                        End If
+                    End If
+                Next nearbyPed
+                Wait(1000)
+
+                Native.Function.Call("stop_ptfx", effect)
+
+                For Each car In vehicles
+                    If Exists(car) Then
+                        If car.Position.DistanceTo(effPos) <= 8 Then
+                            Native.Function.Call("SET_VEHICLE_EXPLODES_ON_HIGH_EXPLOSION_DAMAGE", car, True)
+                        End If
+                    End If
+                Next car
+
+                Player.Character.Invincible = False
+                force = 0.5
+                waitTime = 500
+            End If
+        End If
+    End Sub
+    Private Sub SuperAir_tick(ByVal sender As Object, ByVal e As EventArgs) Handles Me.Tick
+        If bSON AndAlso Game.isKeyPressed(hkFusRoDah) Then
+            If (Not Player.Character.isDead() AndAlso Not Player.Character.isGettingUp() AndAlso Not Player.Character.isGettingIntoAVehicle()) Then
+                If waitTime > 0 Then
+                    waitTime -= Interval
+                    If waitTime < 0 Then
+                        waitTime = 0
+                    End If
+                End If
+                force += 0.5
+                If Not Player.Character.isSittingInVehicle() AndAlso
+                    Not Game.isGameKeyPressed(GameKey.MoveForward) AndAlso
+                    Not Game.isGameKeyPressed(GameKey.MoveBackward) AndAlso
+                    Not Game.isGameKeyPressed(GameKey.MoveLeft) AndAlso
+                    Not Game.isGameKeyPressed(GameKey.MoveRight) Then
+
+                    Player.Character.Task.TurnTo(Player.Character.Position + Game.CurrentCamera.Direction)
+                End If
+            End If
+        End If
+    End Sub
+    Private Sub GraphicsEventHandler(ByVal sender As Object, ByVal e As GraphicsEventArgs) Handles MyBase.PerFrameDrawing
+        If bSON Then
+            If effectAlpha > 0 Then
+                e.Graphics.DrawRectangle(Game.Resolution.Width / 2, Game.Resolution.Height / 2, Game.Resolution.Width, Game.Resolution.Height, Color.FromArgb(effectAlpha, 0, 100, 200))
+                effectAlpha -= 10
+            End If
+            Dim i As Double
+            For i = 0 To force
+                e.Graphics.DrawRectangle(Game.Resolution.Width / 2, Game.Resolution.Height - 50, 10 * i, 10, Color.FromArgb(100, 255, 0, 0))
+            Next
+        End If
+    End Sub
+    Private Sub PlaySound(ByVal sFile)
+        Try
+            Dim sPlayer As New System.Media.SoundPlayer()
+            sPlayer.SoundLocation = sFile
+            sPlayer.Load()
+            sPlayer.Play()
+        Catch
+        End Try
+    End Sub
+    Private Sub Burn()
+        If bSON Then
+            Dim nearbyPed As Ped
+            Dim peds() As Ped = World.GetPeds(Player.Character.Position, 10)
+            For Each nearbyPed In peds
+                nearbyPed.isOnFire = True
+            Next nearbyPed
+        End If
+        If bSON Then
+            Dim veh As Vehicle
+            Dim vehicles() As Vehicle = World.GetVehicles(Player.Character.Position, 10)
+            For Each veh In vehicles
+                World.AddExplosion(veh.Position.ToGround(), ExplosionType.Rocket, 5, True, False)
+            Next veh
+        End If
+    End Sub
+    Private Sub FireVehicle_Tick(ByVal sender As Object, ByVal e As EventArgs) Handles Me.Tick
+        If bSON3 Then
+            If Exists(Player.Character.CurrentVehicle) AndAlso Player.Character.CurrentVehicle Is myFlyingVehicle Then Return
+            If Exists(Player.Character.CurrentVehicle) AndAlso Player.Character.CurrentVehicle.Speed > 15 Then World.AddExplosion(Player.Character.Position, ExplosionType.Molotov, 2, False, False)
+        End If
+        If bSON3 Then
+            Dim nearbyPed As Ped
+            Dim peds() As Ped = World.GetPeds(Player.Character.Position, 10)
+            For Each nearbyPed In peds
+                If (Exists(Player.Character.CurrentVehicle) AndAlso Player.Character.CurrentVehicle.Speed > 15 AndAlso Exists(nearbyPed)) Then nearbyPed.isOnFire = True
+            Next nearbyPed
+        End If
+        If bSON3 Then
+            Dim veh As Vehicle
+            Dim vehicles() As Vehicle = World.GetVehicles(Player.Character.Position, 10)
+            For Each veh In vehicles
+                If (Exists(Player.Character.CurrentVehicle) AndAlso Player.Character.CurrentVehicle.Speed > 15 AndAlso Exists(veh)) AndAlso Not veh Is Player.Character.CurrentVehicle Then
+                    veh.PetrolTankHealth = -1
+                    World.AddExplosion(veh.Position.ToGround(), ExplosionType.Molotov, 5, True, False)
+                End If
+            Next veh
+        End If
+        If bSON3 Then
+            Dim veh As Vehicle
+            Dim vehicles() As Vehicle = World.GetVehicles(Player.Character.Position, 10)
+            For Each veh In vehicles
+                If (Exists(Player.Character.CurrentVehicle) AndAlso Player.Character.CurrentVehicle.Speed > 30 AndAlso Exists(veh)) AndAlso Not veh Is Player.Character.CurrentVehicle Then
+                    veh.PetrolTankHealth = -1
+                    World.AddExplosion(veh.Position.ToGround(), ExplosionType.Rocket, 5, True, False)
+                End If
+            Next veh
+        End If
+    End Sub
+    Private Sub SpawnBike()
+        If bSON Then
+            If Player.Character.isInVehicle() Then Return
+            Dim v As Vehicle = World.CreateVehicle("NRG900", Player.Character.Position.Around(0))
+            v.NoLongerNeeded()
+        End If
+    End Sub
+    Private Sub FirePunch()
+        If (bSON AndAlso Exists(Player.Character) AndAlso Not Player.Character.isInVehicle()) Then
+            Player.Character.MakeProofTo(True, True, True, True, True)
+            Player.Character.Weapons.Select(Weapon.Unarmed)
+            World.AddExplosion(Player.Character.Position, ExplosionType.Molotov, 5, True, False)
+            Dim fireEffect As Integer = Native.Function.Call(Of Integer)("START_PTFX_ON_PED_BONE", "ambient_fire_generic", Player.Character, 0, 0, 0, 0, 0, 0, 1232, 1.0)
+            Wait(1500)
+            Player.Character.Task.PlayAnimation(PowerPunchAnim, "land_safe", 10, AnimationFlags.Unknown01)
+            Wait(800)
+            Native.Function.Call("STOP_PTFX", fireEffect)
+            Dim playe As Ped
+            Dim p As Ped()
+
+            Dim vhe As Vehicle
+            Dim vh As Vehicle()
+
+            Dim objt As [Object]
+            Dim obj As [Object]()
+
+            p = World.GetAllPeds()
+
+            For Each playe In p
+                If Exists(playe) AndAlso Not playe.RelationshipGroup = RelationshipGroup.Player Then
+                    If Player.Character.Position.DistanceTo(playe.Position) <= 15 Then
+                        If Player.Character.Position.DistanceTo(playe.Position) >= 1 Then
+                            playe.ForceRagdoll(2000)
+                            Native.Function.Call("APPLY_FORCE_TO_PED", playe, True, 0.0F, 0.0F, 8.0F, 0.0F, 0.0F, 0.0F, True, False, True, True)
+                            playe.IsOnFire = True
+                        End If
+                    End If
+                End If
+            Next playe
+
+            vh = World.GetAllVehicles()
+
+            For Each vhe In vh
+                If Exists(vhe) Then
+                    If Player.Character.Position.DistanceTo(vhe.Position) <= 15 Then
+                        Native.Function.Call("Apply_Force_To_Car", vhe, True, 0.0F, 0.0F, 8.0F, 0.0F, 0.0F, 0.0F, False, False, False, True)
+                        World.AddExplosion(vhe.Position.ToGround(), ExplosionType.Molotov, 5, True, False)
+                        vhe.PetrolTankHealth = -1
+                    End If
+                End If
+            Next vhe
+
+            obj = World.GetAllObjects()
+
+            For Each objt In obj
+                If Exists(objt) Then
+                    If Player.Character.Position.DistanceTo(objt.Position) <= 15 Then
+                        Native.Function.Call("Apply_Force_To_Object", objt, True, 0.0F, 0.0F, 8.0F, 0.0F, 0.0F, 0.0F, False, False, False, True)
+                    End If
+                End If
+            Next objt
+
+            Wait(175)
+
+            Dim pe As Ped
+            Dim pedestre As Ped()
+
+            Dim ve As Vehicle
+            Dim veh As Vehicle()
+
+            Dim objet As [Object]
+            Dim ob As [Object]()
+
+            pedestre = World.GetAllPeds()
+
+            For Each pe In pedestre
+                If Exists(pe) AndAlso Not pe.RelationshipGroup = RelationshipGroup.Player Then
+                    If Player.Character.Position.DistanceTo(pe.Position) >= 14 Then
+                        If Player.Character.Position.DistanceTo(pe.Position) < 30 Then
+                            pe.ForceRagdoll(6000)
+                            Native.Function.Call("APPLY_FORCE_TO_PED", pe, True, 0.0F, 0.0F, 7.0F, 0.0F, 0.0F, 0.0F, True, False, True, True)
+                            pe.IsOnFire = True
+                        End If
+                    End If
+                End If
+            Next pe
+
+            veh = World.GetAllVehicles()
+
+            For Each ve In veh
+                If Exists(ve) Then
+                    If Player.Character.Position.DistanceTo(ve.Position) >= 14 Then
+                        If Player.Character.Position.DistanceTo(ve.Position) < 30 Then
+                            Native.Function.Call("Apply_Force_To_Car", ve, True, 0.0F, 0.0F, 7.0F, 0.0F, 0.0F, 0.0F, False, False, False, True)
+                            World.AddExplosion(ve.Position.ToGround(), ExplosionType.Molotov, 5, True, False)
+                            ve.PetrolTankHealth = -1
+                        End If
+                    End If
+                End If
+            Next ve
+
+            ob = World.GetAllObjects()
+
+            For Each objet In ob
+                If Exists(objet) Then
+                    If Player.Character.Position.DistanceTo(objet.Position) <= 15 Then
+                        Native.Function.Call("Apply_Force_To_Object", objet, True, 0.0F, 0.0F, 7.0F, 0.0F, 0.0F, 0.0F, False, False, False, True)
+                    End If
+                End If
+            Next objet
+
+            Wait(175)
+
+            Dim peddy As Ped
+            Dim pedd As Ped()
+
+            Dim veicolo As Vehicle
+            Dim v As Vehicle()
+
+            Dim objectus As [Object]
+            Dim o As [Object]()
+
+            pedd = World.GetAllPeds()
+
+            For Each peddy In pedd
+                If Exists(peddy) AndAlso Not peddy.RelationshipGroup = RelationshipGroup.Player Then
+                    If Player.Character.Position.DistanceTo(peddy.Position) >= 29 Then
+                        If Player.Character.Position.DistanceTo(peddy.Position) < 45 Then
+                            peddy.ForceRagdoll(6000)
+                            Native.Function.Call("APPLY_FORCE_TO_PED", peddy, True, 0.0F, 0.0F, 7.0F, 0.0F, 0.0F, 0.0F, True, False, True, True)
+                            peddy.IsOnFire = True
+                        End If
+                    End If
+                End If
+            Next peddy
+
+            v = World.GetAllVehicles()
+
+            For Each veicolo In v
+                If Exists(veicolo) Then
+                    If Player.Character.Position.DistanceTo(veicolo.Position) >= 29 Then
+                        If Player.Character.Position.DistanceTo(veicolo.Position) < 45 Then
+                            Native.Function.Call("Apply_Force_To_Car", veicolo, True, 0.0F, 0.0F, 7.0F, 0.0F, 0.0F, 0.0F, False, False, False, True)
+                            World.AddExplosion(veicolo.Position.ToGround(), ExplosionType.Molotov, 5, True, False)
+                            veicolo.PetrolTankHealth = -1
+                        End If
+                    End If
+                End If
+            Next veicolo
+
+            o = World.GetAllObjects()
+
+            For Each objectus In o
+                If Exists(objectus) Then
+                    If Player.Character.Position.DistanceTo(objectus.Position) <= 15 Then
+                        Native.Function.Call("Apply_Force_To_Object", objectus, True, 0.0F, 0.0F, 7.0F, 0.0F, 0.0F, 0.0F, False, False, False, True)
+                    End If
+                End If
+            Next objectus
+
+            Wait(175)
+
+            Dim playing As Ped
+            Dim plahar As Ped()
+
+            Dim vex As Vehicle
+            Dim co As Vehicle()
+
+            Dim objects As [Object]
+            Dim items As [Object]()
+            plahar = World.GetAllPeds()
+
+            For Each playing In plahar
+                If Exists(playing) AndAlso Not playing.RelationshipGroup = RelationshipGroup.Player Then
+                    If Player.Character.Position.DistanceTo(playing.Position) >= 44 Then
+                        If Player.Character.Position.DistanceTo(playing.Position) < 60 Then
+                            playing.ForceRagdoll(6000)
+                            Native.Function.Call("APPLY_FORCE_TO_PED", playing, True, 0.0F, 0.0F, 6.0F, 0.0F, 0.0F, 0.0F, True, False, True, True)
+                            playing.IsOnFire = True
+                        End If
+                    End If
+                End If
+            Next playing
+
+            co = World.GetAllVehicles()
+
+            For Each vex In co
+                If Exists(vex) Then
+                    If Player.Character.Position.DistanceTo(vex.Position) >= 44 Then
+                        If Player.Character.Position.DistanceTo(vex.Position) < 60 Then
+                            Native.Function.Call("Apply_Force_To_Car", vex, True, 0.0F, 0.0F, 6.0F, 0.0F, 0.0F, 0.0F, False, False, False, True)
+                            World.AddExplosion(vex.Position.ToGround(), ExplosionType.Molotov, 5, True, False)
+                            vex.PetrolTankHealth = -1
+                        End If
+                    End If
+                End If
+            Next vex
+
+            items = World.GetAllObjects()
+
+            For Each objects In items
+                If Exists(objects) Then
+                    If Player.Character.Position.DistanceTo(objects.Position) <= 15 Then
+                        Native.Function.Call("Apply_Force_To_Object", objects, True, 0.0F, 0.0F, 6.0F, 0.0F, 0.0F, 0.0F, False, False, False, True)
+                    End If
+                End If
+            Next objects
+
+            Wait(175)
+
+            Dim play As Ped
+            Dim pi As Ped()
+
+            Dim vea As Vehicle
+            Dim evea As Vehicle()
+
+            Dim objeto As [Object]
+            Dim ob4 As [Object]()
+            pi = World.GetAllPeds()
+
+            For Each play In pi
+                If Exists(play) AndAlso Not play.RelationshipGroup = RelationshipGroup.Player Then
+                    If Player.Character.Position.DistanceTo(play.Position) >= 59 Then
+                        If Player.Character.Position.DistanceTo(play.Position) < 75 Then
+                            play.ForceRagdoll(6000)
+                            Native.Function.Call("APPLY_FORCE_TO_PED", play, True, 0.0F, 0.0F, 4.5F, 0.0F, 0.0F, 0.0F, True, False, True, True)
+                            play.isOnFire = True
+                        End If
+                    End If
+                End If
+            Next play
+
+            evea = World.GetAllVehicles()
+
+            For Each vea In evea
+                If Exists(vea) Then
+                    If Player.Character.Position.DistanceTo(vea.Position) >= 59 Then
+                        If Player.Character.Position.DistanceTo(vea.Position) < 75 Then
+
+                            Native.Function.Call("Apply_Force_To_Car", vea, True, 0.0F, 0.0F, 4.5F, 0.0F, 0.0F, 0.0F, False, False, False, True)
+                            World.AddExplosion(vea.Position.ToGround(), ExplosionType.Molotov, 5, True, False)
+                            vea.PetrolTankHealth = -1
+
+                        End If
+                    End If
+                End If
+            Next vea
+
+            ob4 = World.GetAllObjects()
+
+            For Each objeto In ob4
+                If Exists(objeto) Then
+                    If Player.Character.Position.DistanceTo(objeto.Position) <= 15 Then
+                        Native.Function.Call("Apply_Force_To_Object", objeto, True, 0.0F, 0.0F, 4.5F, 0.0F, 0.0F, 0.0F, False, False, False, True)
+                    End If
+                End If
+            Next objeto
+
+            Wait(175)
+
+            Dim player5 As Ped
+            Dim players5 As Ped()
+
+            Dim veha As Vehicle
+            Dim v5 As Vehicle()
+
+            Dim objet10 As [Object]
+            Dim ob5 As [Object]()
+            players5 = World.GetAllPeds()
+
+            For Each player5 In players5
+                If Exists(player5) AndAlso Not player5.RelationshipGroup = RelationshipGroup.Player Then
+                    If Player.Character.Position.DistanceTo(player5.Position) >= 74 Then
+                        If Player.Character.Position.DistanceTo(player5.Position) < 90 Then
+                            player5.ForceRagdoll(6000)
+                            Native.Function.Call("APPLY_FORCE_TO_PED", player5, True, 0.0F, 0.0F, 2.0F, 0.0F, 0.0F, 0.0F, True, False, True, True)
+                            player5.isOnFire = True
+                        End If
+                    End If
+                End If
+            Next player5
+
+            v5 = World.GetAllVehicles()
+
+            For Each veha In v5
+                If Exists(veha) Then
+                    If Player.Character.Position.DistanceTo(veha.Position) >= 74 Then
+
+                        If Player.Character.Position.DistanceTo(veha.Position) < 90 Then
+
+                            Native.Function.Call("Apply_Force_To_Car", veha, True, 0.0F, 0.0F, 2.0F, 0.0F, 0.0F, 0.0F, False, False, False, True)
+                            World.AddExplosion(veha.Position.ToGround(), ExplosionType.Molotov, 5, True, False)
+                            veha.PetrolTankHealth = -1
+                        End If
+                    End If
+                End If
+            Next veha
+
+            ob5 = World.GetAllObjects()
+
+            For Each objet10 In ob5
+                If Exists(objet10) Then
+                    If Player.Character.Position.DistanceTo(objet10.Position) <= 15 Then
+                        Native.Function.Call("Apply_Force_To_Object", objet10, True, 0.0F, 0.0F, 2.0F, 0.0F, 0.0F, 0.0F, False, False, False, True)
+                    End If
+                End If
+            Next objet10
+
+            Player.Character.MakeProofTo(False, False, False, False, False)
+        End If
+    End Sub
+    Private Sub Fly_tick(ByVal sender As Object, ByVal e As EventArgs) Handles Me.Tick
+        If bSON Then
+            If bFlightModeOn Then
+                Native.Function.Call("set_car_forward_speed", myFlyingVehicle, speed)
+                myFlyingVehicle.EngineRunning = False
+                myFlyingVehicle.MakeProofTo(True, True, True, False, True)
+                myFlyingVehicle.Rotation = Game.CurrentCamera.Rotation
+                If speed = 0 Then Player.Character.Animation.Play(animSetFlight, "full_brake_for_landing", 5, AnimationFlags.None Or AnimationFlags.Unknown05)
+                If speed < 10 Then Player.Character.Animation.Play(animSetFlight, "full_brake_for_landing", 5, AnimationFlags.None Or AnimationFlags.Unknown05)
+                If speed > 25 Then Player.Character.Animation.Play(animSetFlight, "free_fall_deccelerate", 5, AnimationFlags.None Or AnimationFlags.Unknown05)
+                If speed > 35 Then Player.Character.Animation.Play(animSetFlight, "free_fall", 5, AnimationFlags.None Or AnimationFlags.Unknown05)
+                If speed > 45 Then Player.Character.Animation.Play(animSetFlight, "free_fall_fast", 5, AnimationFlags.None Or AnimationFlags.Unknown05)
+                If speed > 45 Then
+
+                    Dim Veh As Vehicle
+                    Dim cars As Vehicle()
+                    Dim p As Ped
+                    Dim peds As Ped()
+
+                    Dim obj As [Object]
+                    Dim objects As [Object]()
+
+                    cars = World.GetAllVehicles()
+
+                    For Each Veh In cars
+                        If Exists(Veh) AndAlso Not Veh Is myFlyingVehicle Then
+                            If Player.Character.Position.DistanceTo(Veh.Position) <= 8 Then
+                                Native.Function.Call("SMASH_CAR_WINDOW", Veh, 0)
+                                Native.Function.Call("SMASH_CAR_WINDOW", Veh, 1)
+                                Native.Function.Call("SMASH_CAR_WINDOW", Veh, 2)
+                                Native.Function.Call("SMASH_CAR_WINDOW", Veh, 3)
+                            End If
+
+                        End If
+                    Next Veh
+
+                    peds = World.GetAllPeds()
+
+                    For Each p In peds
+                        If Player.Character.Position.DistanceTo(p.Position) <= 8 Then
+                            p.ForceRagdoll(2000)
+                            Native.Function.Call("APPLY_FORCE_TO_PED", p, True, 0.0F, 0.0F, 0.2F, 0.0F, 0.0F, 0.0F, True, False, True, True)
+
+                        End If
+                    Next p
+
+                    objects = World.GetAllObjects()
+
+                    For Each obj In objects
+                        If Exists(obj) Then
+                            If Player.Character.Position.DistanceTo(obj.Position) <= 8 Then
+                                Native.Function.Call("Apply_Force_To_Object", obj, True, 0.0F, 0.0F, 0.2F, 0.0F, 0.0F, 0.0F, False, False, False, True)
+                            End If
+                        End If
+                    Next obj
+                End If
+                Native.Function.Call("set_car_forward_speed", myFlyingVehicle, speed)
+                If Game.isGameKeyPressed(GameKey.MoveForward) AndAlso speed < 133 Then
+                    speed += 1
+                End If
+                If Game.isGameKeyPressed(GameKey.MoveBackward) Then
+                    speed -= 1
+                End If
+
+            End If
+        End If
+    End Sub
+    Private Sub playLandAnim()
+        speed = 0
+        myFlyingVehicle.Delete()
+        Player.Character.Animation.Play(animSetFlight, "full_brake_for_landing", 5, AnimationFlags.None Or AnimationFlags.Unknown05)
+        Player.Character.Velocity /= 100
+        Wait(5)
+        Player.Character.ApplyForce(Vector3.WorldDown * 50)
+        Wait(5)
+        playLandAnim3()
+    End Sub
+    Private Sub playLandAnim2()
+        speed = 0
+        If Player.Character.Animation.isPlaying(animSetFlight, "full_brake_for_landing") AndAlso Player.Character.HeightAboveGround < 2 Then
+            Player.Character.Task.PlayAnimation(animSetFlight, "land_safe", 10, AnimationFlags.Unknown01)
+        End If
+        Wait(900)
+        If Player.Character.Animation.isPlaying(animSetFlight, "land_safe") Then
+            Player.Character.Task.ClearAllImmediately()
+        End If
+    End Sub
+    Private Sub playLandAnim3()
+        If Player.Character.HeightAboveGround < 2 Then
+            playLandAnim2()
+        End If
+        If Player.Character.HeightAboveGround > 2 Then
+            playLandAnim()
+        End If
+    End Sub
+    Private Sub playLandAnim4()
+        Player.Character.Task.ClearAllImmediately()
+        playLandAnim()
+    End Sub
+    Private Sub Riders_Tick(ByVal sender As Object, ByVal e As EventArgs) Handles Me.Tick
+        If bSON4 Then
+            p1.Task.AlwaysKeepTask = True
+            p2.Task.AlwaysKeepTask = True
+            Wait(100)
+
+            p1.Task.DriveTo(Player.Character.Position.Around(0), 50, False, True)
+            p2.Task.DriveTo(Player.Character.Position.Around(0), 50, False, True)
+            Wait(100)
+
+            p1.CanBeKnockedOffBike = False
+            p2.CanBeKnockedOffBike = False
+
+            p1.MakeProofTo(True, True, True, True, True)
+            v1.MakeProofTo(True, True, True, True, True)
+            p2.MakeProofTo(True, True, True, True, True)
+            v2.MakeProofTo(True, True, True, True, True)
+
+        End If
+    End Sub
+End Class
