@@ -844,7 +844,7 @@ Public Class SuperPowersV2
                     peds = World.GetAllPeds()
 
                     For Each p In peds
-                        If Player.Character.Position.DistanceTo(p.Position) <= 8 Then
+                        If p <> Player.Character AndAlso Player.Character.Position.DistanceTo(p.Position) <= 8 Then
                             p.ForceRagdoll(2000)
                             Native.Function.Call("APPLY_FORCE_TO_PED", p, True, 0.0F, 0.0F, 0.2F, 0.0F, 0.0F, 0.0F, True, False, True, True)
 

@@ -159,6 +159,7 @@ Public Class SuperPowersTests
         Assert.True(Noted("plays parachute/free_fall_fast"))
         Assert.True(Noted("SMASH_CAR_WINDOW vehicle 2, 0"))
         Assert.True(PedAt(2, 2).isRagdoll)
+        Assert.False(Player.isRagdoll)
         Run("hold S 3")
         Assert.Equal(49, bike.Speed)
         Run("X")
