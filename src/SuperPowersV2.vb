@@ -293,9 +293,11 @@ Public Class SuperPowersV2
                         Player.Character.Animation.Play(aSet, "dodge_back", 1)
                         Wait(1000)
 
-                        If Player.Character.isRagdoll Then Return
-
-                        PlaySound(".\Scripts\SuperPowers\fdr2.wav")
+                        If Player.Character.isRagdoll Then
+                            force = 0.5
+                            waitTime = 500
+                            Return
+                        End If
                     End If
                     foward = Player.Character.Direction
                 End If
