@@ -601,7 +601,7 @@ Public Class SuperPowersV2
 
             For Each objet In ob
                 If Exists(objet) Then
-                    If Player.Character.Position.DistanceTo(objet.Position) <= 15 Then
+                    If Player.Character.Position.DistanceTo(objet.Position) >= 14 AndAlso Player.Character.Position.DistanceTo(objet.Position) < 30 Then
                         Native.Function.Call("Apply_Force_To_Object", objet, True, 0.0F, 0.0F, 7.0F, 0.0F, 0.0F, 0.0F, False, False, False, True)
                     End If
                 End If
@@ -650,7 +650,7 @@ Public Class SuperPowersV2
 
             For Each objectus In o
                 If Exists(objectus) Then
-                    If Player.Character.Position.DistanceTo(objectus.Position) <= 15 Then
+                    If Player.Character.Position.DistanceTo(objectus.Position) >= 29 AndAlso Player.Character.Position.DistanceTo(objectus.Position) < 45 Then
                         Native.Function.Call("Apply_Force_To_Object", objectus, True, 0.0F, 0.0F, 7.0F, 0.0F, 0.0F, 0.0F, False, False, False, True)
                     End If
                 End If
@@ -698,7 +698,7 @@ Public Class SuperPowersV2
 
             For Each objects In items
                 If Exists(objects) Then
-                    If Player.Character.Position.DistanceTo(objects.Position) <= 15 Then
+                    If Player.Character.Position.DistanceTo(objects.Position) >= 44 AndAlso Player.Character.Position.DistanceTo(objects.Position) < 60 Then
                         Native.Function.Call("Apply_Force_To_Object", objects, True, 0.0F, 0.0F, 6.0F, 0.0F, 0.0F, 0.0F, False, False, False, True)
                     End If
                 End If
@@ -748,7 +748,7 @@ Public Class SuperPowersV2
 
             For Each objeto In ob4
                 If Exists(objeto) Then
-                    If Player.Character.Position.DistanceTo(objeto.Position) <= 15 Then
+                    If Player.Character.Position.DistanceTo(objeto.Position) >= 59 AndAlso Player.Character.Position.DistanceTo(objeto.Position) < 75 Then
                         Native.Function.Call("Apply_Force_To_Object", objeto, True, 0.0F, 0.0F, 4.5F, 0.0F, 0.0F, 0.0F, False, False, False, True)
                     End If
                 End If
@@ -798,7 +798,7 @@ Public Class SuperPowersV2
 
             For Each objet10 In ob5
                 If Exists(objet10) Then
-                    If Player.Character.Position.DistanceTo(objet10.Position) <= 15 Then
+                    If Player.Character.Position.DistanceTo(objet10.Position) >= 74 AndAlso Player.Character.Position.DistanceTo(objet10.Position) < 90 Then
                         Native.Function.Call("Apply_Force_To_Object", objet10, True, 0.0F, 0.0F, 2.0F, 0.0F, 0.0F, 0.0F, False, False, False, True)
                     End If
                 End If
