@@ -6,11 +6,11 @@ Imports System.Drawing
 Public Class SuperPowersV2
     Inherits GTA.Script
 
-    Dim bSON As Boolean = False
+    Dim bPowersOn As Boolean = False
     Dim bSON1 As Boolean = False
-    Dim bSON2 As Boolean = False
-    Dim bSON3 As Boolean = False
-    Dim bSON4 As Boolean = False
+    Dim bNeverWantedOn As Boolean = False
+    Dim bFireVehicleOn As Boolean = False
+    Dim bRidersOn As Boolean = False
 
     Dim PowersActivate, WantedActivate, hkFusRoDah, FireVehicle, Bikers, FlyActivate As Integer
     Dim waitTime As Short = 500
@@ -73,8 +73,8 @@ Public Class SuperPowersV2
     End Sub
     Private Sub Activate(ByVal sender As Object, ByVal e As GTA.KeyEventArgs) Handles Me.KeyDown
         If (e.Key = PowersActivate) Then
-            bSON = Not bSON
-            If bSON Then
+            bPowersOn = Not bPowersOn
+            If bPowersOn Then
                 Player.Character.MakeProofTo(False, True, True, True, False)
                 Player.Model = ReadIniString("Skin Name", "HotKeys", "none")
                 World.AddExplosion(Player.Character.Position)
@@ -84,12 +84,12 @@ Public Class SuperPowersV2
                 msg("Powers OFF", 3000)
             End If
         End If
-        If (bSON AndAlso e.Key = hkFusRoDah) Then
+        If (bPowersOn AndAlso e.Key = hkFusRoDah) Then
             If (Not Player.Character.isDead() AndAlso Not Player.Character.isGettingUp() AndAlso Not Player.Character.isGettingIntoAVehicle()) Then
                 PlaySound(".\Scripts\SuperPowers\fdr1.wav")
             End If
         End If
-        If bSON Then
+        If bPowersOn Then
             Dim p1 As Ped
             Dim p2 As Ped
             Select Case e.Key
@@ -107,23 +107,23 @@ Public Class SuperPowersV2
                     Group.RemoveAllMembers()
             End Select
         End If
-        If (bSON AndAlso e.Key = WantedActivate) Then
-            bSON2 = Not bSON2
-            If bSON2 Then
+        If (bPowersOn AndAlso e.Key = WantedActivate) Then
+            bNeverWantedOn = Not bNeverWantedOn
+            If bNeverWantedOn Then
                 msg("Never Wanted ON", 3000)
             Else
                 msg("Never Wanted OFF", 3000)
             End If
         End If
-        If (bSON AndAlso e.Key = FireVehicle) Then
-            bSON3 = Not bSON3
-            If bSON3 Then
+        If (bPowersOn AndAlso e.Key = FireVehicle) Then
+            bFireVehicleOn = Not bFireVehicleOn
+            If bFireVehicleOn Then
                 msg("FireVehicle ON", 3000)
             Else
                 msg("FireVehicle OFF", 3000)
             End If
         End If
-        If bSON AndAlso e.Key = FlyActivate Then
+        If bPowersOn AndAlso e.Key = FlyActivate Then
             If (Not Player.Character.isGettingUp() AndAlso Not Player.Character.isGettingIntoAVehicle() AndAlso Not Player.Character.isDead()) Then
                 bFlightModeOn = Not bFlightModeOn
                 If bFlightModeOn Then
@@ -153,9 +153,9 @@ Public Class SuperPowersV2
                 End If
             End If
         End If
-        If bSON AndAlso e.Key = Bikers Then
-            bSON4 = Not bSON4
-            If bSON4 Then
+        If bPowersOn AndAlso e.Key = Bikers Then
+            bRidersOn = Not bRidersOn
+            If bRidersOn Then
                 p1 = World.CreatePed(PedModel, Player.Character.Position.Around(50))
                 v1 = World.CreateVehicle("NRG900", Player.Character.Position.Around(50))
                 Wait(100)
@@ -189,7 +189,7 @@ Public Class SuperPowersV2
         End If
     End Sub
     Private Sub Health_Tick(ByVal sender As Object, ByVal e As EventArgs) Handles MyBase.Tick
-        If bSON Then
+        If bPowersOn Then
             Player.Model = ReadIniString("Skin Name", "HotKeys", "none")
             Player.Character.MakeProofTo(False, True, True, True, False)
             If Player.Character.Health < 100 Or Player.Character.Armor < 100 Then
@@ -202,13 +202,13 @@ Public Class SuperPowersV2
         End If
     End Sub
     Private Sub AmmoAndCarHealthAndOthers_Tick(ByVal sender As Object, ByVal e As EventArgs) Handles Me.Tick
-        If bSON AndAlso Exists(Player.Character.CurrentVehicle) Then Player.Character.CurrentVehicle.MakeProofTo(True, True, True, True, True)
-        If bSON AndAlso Exists(Player.Character.CurrentVehicle) Then Player.Character.CurrentVehicle.CanBeDamaged = False
-        If bSON AndAlso Exists(Player.Character.CurrentVehicle) Then Player.Character.CurrentVehicle.CanBeVisiblyDamaged = False
-        If bSON Then Player.Character.Accuracy = 999
-        If bSON Then Player.Character.WillFlyThroughWindscreen = False
-        If bSON AndAlso Player.WantedLevel > 2 Then Player.WantedLevel = 6
-        If bSON Then
+        If bPowersOn AndAlso Exists(Player.Character.CurrentVehicle) Then Player.Character.CurrentVehicle.MakeProofTo(True, True, True, True, True)
+        If bPowersOn AndAlso Exists(Player.Character.CurrentVehicle) Then Player.Character.CurrentVehicle.CanBeDamaged = False
+        If bPowersOn AndAlso Exists(Player.Character.CurrentVehicle) Then Player.Character.CurrentVehicle.CanBeVisiblyDamaged = False
+        If bPowersOn Then Player.Character.Accuracy = 999
+        If bPowersOn Then Player.Character.WillFlyThroughWindscreen = False
+        If bPowersOn AndAlso Player.WantedLevel > 2 Then Player.WantedLevel = 6
+        If bPowersOn Then
             Game.DisableMaxAmmoLimit = True
             With Player.Character
                 .Weapons.BarettaShotgun.Ammo = 30000
@@ -225,20 +225,20 @@ Public Class SuperPowersV2
         End If
     End Sub
     Private Sub ExplosionAndRepair()
-        If bSON Then
+        If bPowersOn Then
             World.AddExplosion(Player.Character.Position)
             If Exists(Player.Character.CurrentVehicle) Then Player.Character.CurrentVehicle.Repair()
         End If
     End Sub
     Private Sub Nitro()
-        If bSON Then
+        If bPowersOn Then
             If Exists(Player.Character.CurrentVehicle) AndAlso Player.Character.CurrentVehicle Is myFlyingVehicle Then Return
             If Exists(Player.Character.CurrentVehicle) Then Player.Character.CurrentVehicle.Speed += 15
             If Exists(Player.Character.CurrentVehicle) Then World.AddExplosion(Player.Character.Position, ExplosionType.Molotov, 2, False, False)
         End If
     End Sub
     Private Sub WantedLevel_Tick(ByVal sender As Object, ByVal e As EventArgs) Handles Me.Tick
-        If bSON2 Then
+        If bNeverWantedOn Then
             If (Player.WantedLevel > 0) Then Player.WantedLevel -= 6
         Else
             Player.WantedLevel += 0
@@ -266,7 +266,7 @@ Public Class SuperPowersV2
         Game.DisplayText(Group.MemberCount & " Duplicate")
     End Sub
     Private Sub SuperAir(ByVal sender As Object, ByVal e As GTA.KeyEventArgs) Handles Me.KeyUp
-        If (bSON AndAlso e.Key = hkFusRoDah) Then
+        If (bPowersOn AndAlso e.Key = hkFusRoDah) Then
             If (Not Player.Character.isDead() AndAlso Not Player.Character.isGettingUp() AndAlso Not Player.Character.isGettingIntoAVehicle()) Then
                 Dim dmg As Double
                 Dim v2 As Vehicle = Player.Character.CurrentVehicle
@@ -406,7 +406,7 @@ Public Class SuperPowersV2
         End If
     End Sub
     Private Sub SuperAir_tick(ByVal sender As Object, ByVal e As EventArgs) Handles Me.Tick
-        If bSON AndAlso Game.isKeyPressed(hkFusRoDah) Then
+        If bPowersOn AndAlso Game.isKeyPressed(hkFusRoDah) Then
             If (Not Player.Character.isDead() AndAlso Not Player.Character.isGettingUp() AndAlso Not Player.Character.isGettingIntoAVehicle()) Then
                 If waitTime > 0 Then
                     waitTime -= Interval
@@ -427,7 +427,7 @@ Public Class SuperPowersV2
         End If
     End Sub
     Private Sub GraphicsEventHandler(ByVal sender As Object, ByVal e As GraphicsEventArgs) Handles MyBase.PerFrameDrawing
-        If bSON Then
+        If bPowersOn Then
             If effectAlpha > 0 Then
                 e.Graphics.DrawRectangle(Game.Resolution.Width / 2, Game.Resolution.Height / 2, Game.Resolution.Width, Game.Resolution.Height, Color.FromArgb(effectAlpha, 0, 100, 200))
                 effectAlpha -= 10
@@ -448,14 +448,14 @@ Public Class SuperPowersV2
         End Try
     End Sub
     Private Sub Burn()
-        If bSON Then
+        If bPowersOn Then
             Dim nearbyPed As Ped
             Dim peds() As Ped = World.GetPeds(Player.Character.Position, 10)
             For Each nearbyPed In peds
                 nearbyPed.isOnFire = True
             Next nearbyPed
         End If
-        If bSON Then
+        If bPowersOn Then
             Dim veh As Vehicle
             Dim vehicles() As Vehicle = World.GetVehicles(Player.Character.Position, 10)
             For Each veh In vehicles
@@ -464,18 +464,18 @@ Public Class SuperPowersV2
         End If
     End Sub
     Private Sub FireVehicle_Tick(ByVal sender As Object, ByVal e As EventArgs) Handles Me.Tick
-        If bSON3 Then
+        If bFireVehicleOn Then
             If Exists(Player.Character.CurrentVehicle) AndAlso Player.Character.CurrentVehicle Is myFlyingVehicle Then Return
             If Exists(Player.Character.CurrentVehicle) AndAlso Player.Character.CurrentVehicle.Speed > 15 Then World.AddExplosion(Player.Character.Position, ExplosionType.Molotov, 2, False, False)
         End If
-        If bSON3 Then
+        If bFireVehicleOn Then
             Dim nearbyPed As Ped
             Dim peds() As Ped = World.GetPeds(Player.Character.Position, 10)
             For Each nearbyPed In peds
                 If (Exists(Player.Character.CurrentVehicle) AndAlso Player.Character.CurrentVehicle.Speed > 15 AndAlso Exists(nearbyPed)) Then nearbyPed.isOnFire = True
             Next nearbyPed
         End If
-        If bSON3 Then
+        If bFireVehicleOn Then
             Dim veh As Vehicle
             Dim vehicles() As Vehicle = World.GetVehicles(Player.Character.Position, 10)
             For Each veh In vehicles
@@ -485,7 +485,7 @@ Public Class SuperPowersV2
                 End If
             Next veh
         End If
-        If bSON3 Then
+        If bFireVehicleOn Then
             Dim veh As Vehicle
             Dim vehicles() As Vehicle = World.GetVehicles(Player.Character.Position, 10)
             For Each veh In vehicles
@@ -497,14 +497,14 @@ Public Class SuperPowersV2
         End If
     End Sub
     Private Sub SpawnBike()
-        If bSON Then
+        If bPowersOn Then
             If Player.Character.isInVehicle() Then Return
             Dim v As Vehicle = World.CreateVehicle("NRG900", Player.Character.Position.Around(0))
             v.NoLongerNeeded()
         End If
     End Sub
     Private Sub FirePunch()
-        If (bSON AndAlso Exists(Player.Character) AndAlso Not Player.Character.isInVehicle()) Then
+        If (bPowersOn AndAlso Exists(Player.Character) AndAlso Not Player.Character.isInVehicle()) Then
             Player.Character.MakeProofTo(True, True, True, True, True)
             Player.Character.Weapons.Select(Weapon.Unarmed)
             World.AddExplosion(Player.Character.Position, ExplosionType.Molotov, 5, True, False)
@@ -808,7 +808,7 @@ Public Class SuperPowersV2
         End If
     End Sub
     Private Sub Fly_tick(ByVal sender As Object, ByVal e As EventArgs) Handles Me.Tick
-        If bSON Then
+        If bPowersOn Then
             If bFlightModeOn Then
                 Native.Function.Call("set_car_forward_speed", myFlyingVehicle, speed)
                 myFlyingVehicle.EngineRunning = False
@@ -907,7 +907,7 @@ Public Class SuperPowersV2
         playLandAnim()
     End Sub
     Private Sub Riders_Tick(ByVal sender As Object, ByVal e As EventArgs) Handles Me.Tick
-        If bSON4 Then
+        If bRidersOn Then
             p1.Task.AlwaysKeepTask = True
             p2.Task.AlwaysKeepTask = True
             Wait(100)
