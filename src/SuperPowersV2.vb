@@ -14,10 +14,10 @@ Public Class SuperPowersV2
 
     Dim PowersActivate, WantedActivate, hkFusRoDah, FireVehicle, Bikers, FlyActivate As Integer
     Dim waitTime As Short = 500
-    Dim p1 As Ped = Nothing
-    Dim v1 As Vehicle = Nothing
-    Dim p2 As Ped = Nothing
-    Dim v2 As Vehicle = Nothing
+    Dim rider1 As Ped = Nothing
+    Dim bike1 As Vehicle = Nothing
+    Dim rider2 As Ped = Nothing
+    Dim bike2 As Vehicle = Nothing
 
     Dim myFlyingVehicle As Vehicle = Nothing
     Dim animSetFlight As AnimationSet
@@ -90,20 +90,20 @@ Public Class SuperPowersV2
             End If
         End If
         If bPowersOn Then
-            Dim p1 As Ped
-            Dim p2 As Ped
+            Dim duplicate As Ped
+            Dim member As Ped
             Select Case e.Key
                 Case Keys.Insert
                     If Not (Group.MemberCount >= 3) Then
-                        p1 = World.CreatePed(PedModel, Player.Character.Position.Around(3), RelationshipGroup.Player)
-                        AddToGroup(p1)
+                        duplicate = World.CreatePed(PedModel, Player.Character.Position.Around(3), RelationshipGroup.Player)
+                        AddToGroup(duplicate)
                     End If
                 Case Keys.Delete
-                    For Each p2 In Group
-                        p2.Weapons.RemoveAll()
-                        p2.Die()
-                        p2.NoLongerNeeded()
-                    Next p2
+                    For Each member In Group
+                        member.Weapons.RemoveAll()
+                        member.Die()
+                        member.NoLongerNeeded()
+                    Next member
                     Group.RemoveAllMembers()
             End Select
         End If
@@ -156,35 +156,35 @@ Public Class SuperPowersV2
         If bPowersOn AndAlso e.Key = Bikers Then
             bRidersOn = Not bRidersOn
             If bRidersOn Then
-                p1 = World.CreatePed(PedModel, Player.Character.Position.Around(50))
-                v1 = World.CreateVehicle("NRG900", Player.Character.Position.Around(50))
+                rider1 = World.CreatePed(PedModel, Player.Character.Position.Around(50))
+                bike1 = World.CreateVehicle("NRG900", Player.Character.Position.Around(50))
                 Wait(100)
-                p2 = World.CreatePed(PedModel, Player.Character.Position.Around(50))
-                v2 = World.CreateVehicle("NRG900", Player.Character.Position.Around(50))
+                rider2 = World.CreatePed(PedModel, Player.Character.Position.Around(50))
+                bike2 = World.CreateVehicle("NRG900", Player.Character.Position.Around(50))
                 Wait(100)
-                p1.Task.WarpIntoVehicle(v1, VehicleSeat.Driver)
-                p2.Task.WarpIntoVehicle(v2, VehicleSeat.Driver)
+                rider1.Task.WarpIntoVehicle(bike1, VehicleSeat.Driver)
+                rider2.Task.WarpIntoVehicle(bike2, VehicleSeat.Driver)
                 Wait(100)
-                p1.AttachBlip()
-                p2.AttachBlip()
-                p1.Task.DriveTo(Player.Character.Position.Around(0), 50, False, True)
-                p1.Task.AlwaysKeepTask = True
-                p2.Task.DriveTo(Player.Character.Position.Around(0), 50, False, True)
-                p2.Task.AlwaysKeepTask = True
-                p1.CanBeKnockedOffBike = False
-                p2.CanBeKnockedOffBike = False
+                rider1.AttachBlip()
+                rider2.AttachBlip()
+                rider1.Task.DriveTo(Player.Character.Position.Around(0), 50, False, True)
+                rider1.Task.AlwaysKeepTask = True
+                rider2.Task.DriveTo(Player.Character.Position.Around(0), 50, False, True)
+                rider2.Task.AlwaysKeepTask = True
+                rider1.CanBeKnockedOffBike = False
+                rider2.CanBeKnockedOffBike = False
                 msg("Rider Exist", 3000)
             Else
                 msg("Rider Not Exist", 3000)
-                p1.NoLongerNeeded()
-                v1.NoLongerNeeded()
-                p2.NoLongerNeeded()
-                v2.NoLongerNeeded()
+                rider1.NoLongerNeeded()
+                bike1.NoLongerNeeded()
+                rider2.NoLongerNeeded()
+                bike2.NoLongerNeeded()
                 Wait(2000)
-                p1.Delete()
-                v1.Delete()
-                p2.Delete()
-                v2.Delete()
+                rider1.Delete()
+                bike1.Delete()
+                rider2.Delete()
+                bike2.Delete()
             End If
         End If
     End Sub
@@ -269,7 +269,7 @@ Public Class SuperPowersV2
         If (bPowersOn AndAlso e.Key = hkFusRoDah) Then
             If (Not Player.Character.isDead() AndAlso Not Player.Character.isGettingUp() AndAlso Not Player.Character.isGettingIntoAVehicle()) Then
                 Dim dmg As Double
-                Dim v2 As Vehicle = Player.Character.CurrentVehicle
+                Dim ownVehicle As Vehicle = Player.Character.CurrentVehicle
                 Dim radius As Double = 15 + force
                 dmg = 0
 
@@ -279,13 +279,13 @@ Public Class SuperPowersV2
                 Dim smashWindowNearPoint As Vector3 = Player.Character.Position + foward * 8
                 Dim smashWindowFarPoint As Vector3 = Player.Character.Position + foward * 20
 
-                If Exists(v2) Then
+                If Exists(ownVehicle) Then
                     Wait(waitTime)
-                    Native.Function.Call("BREAK_CAR_DOOR", v2, 4, False)
-                    Native.Function.Call("SMASH_CAR_WINDOW", v2, 0)
-                    Native.Function.Call("SMASH_CAR_WINDOW", v2, 1)
-                    Native.Function.Call("SMASH_CAR_WINDOW", v2, 2)
-                    Native.Function.Call("SMASH_CAR_WINDOW", v2, 3)
+                    Native.Function.Call("BREAK_CAR_DOOR", ownVehicle, 4, False)
+                    Native.Function.Call("SMASH_CAR_WINDOW", ownVehicle, 0)
+                    Native.Function.Call("SMASH_CAR_WINDOW", ownVehicle, 1)
+                    Native.Function.Call("SMASH_CAR_WINDOW", ownVehicle, 2)
+                    Native.Function.Call("SMASH_CAR_WINDOW", ownVehicle, 3)
                 Else
                     If Exists(Game.DefaultCamera) Then
                         Player.Character.Heading = Game.CurrentCamera.Heading
@@ -908,21 +908,21 @@ Public Class SuperPowersV2
     End Sub
     Private Sub Riders_Tick(ByVal sender As Object, ByVal e As EventArgs) Handles Me.Tick
         If bRidersOn Then
-            p1.Task.AlwaysKeepTask = True
-            p2.Task.AlwaysKeepTask = True
+            rider1.Task.AlwaysKeepTask = True
+            rider2.Task.AlwaysKeepTask = True
             Wait(100)
 
-            p1.Task.DriveTo(Player.Character.Position.Around(0), 50, False, True)
-            p2.Task.DriveTo(Player.Character.Position.Around(0), 50, False, True)
+            rider1.Task.DriveTo(Player.Character.Position.Around(0), 50, False, True)
+            rider2.Task.DriveTo(Player.Character.Position.Around(0), 50, False, True)
             Wait(100)
 
-            p1.CanBeKnockedOffBike = False
-            p2.CanBeKnockedOffBike = False
+            rider1.CanBeKnockedOffBike = False
+            rider2.CanBeKnockedOffBike = False
 
-            p1.MakeProofTo(True, True, True, True, True)
-            v1.MakeProofTo(True, True, True, True, True)
-            p2.MakeProofTo(True, True, True, True, True)
-            v2.MakeProofTo(True, True, True, True, True)
+            rider1.MakeProofTo(True, True, True, True, True)
+            bike1.MakeProofTo(True, True, True, True, True)
+            rider2.MakeProofTo(True, True, True, True, True)
+            bike2.MakeProofTo(True, True, True, True, True)
 
         End If
     End Sub
