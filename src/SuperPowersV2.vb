@@ -513,296 +513,296 @@ Public Class SuperPowersV2
             Player.Character.Task.PlayAnimation(PowerPunchAnim, "land_safe", 10, AnimationFlags.Unknown01)
             Wait(800)
             Native.Function.Call("STOP_PTFX", fireEffect)
-            Dim playe As Ped
-            Dim p As Ped()
+            Dim ped1 As Ped
+            Dim peds1 As Ped()
 
-            Dim vhe As Vehicle
-            Dim vh As Vehicle()
+            Dim vehicle1 As Vehicle
+            Dim vehicles1 As Vehicle()
 
-            Dim objt As [Object]
-            Dim obj As [Object]()
+            Dim object1 As [Object]
+            Dim objects1 As [Object]()
 
-            p = World.GetAllPeds()
+            peds1 = World.GetAllPeds()
 
-            For Each playe In p
-                If Exists(playe) AndAlso Not playe.RelationshipGroup = RelationshipGroup.Player Then
-                    If Player.Character.Position.DistanceTo(playe.Position) <= 15 Then
-                        If Player.Character.Position.DistanceTo(playe.Position) >= 1 Then
-                            playe.ForceRagdoll(2000)
-                            Native.Function.Call("APPLY_FORCE_TO_PED", playe, True, 0.0F, 0.0F, 8.0F, 0.0F, 0.0F, 0.0F, True, False, True, True)
-                            playe.IsOnFire = True
+            For Each ped1 In peds1
+                If Exists(ped1) AndAlso Not ped1.RelationshipGroup = RelationshipGroup.Player Then
+                    If Player.Character.Position.DistanceTo(ped1.Position) <= 15 Then
+                        If Player.Character.Position.DistanceTo(ped1.Position) >= 1 Then
+                            ped1.ForceRagdoll(2000)
+                            Native.Function.Call("APPLY_FORCE_TO_PED", ped1, True, 0.0F, 0.0F, 8.0F, 0.0F, 0.0F, 0.0F, True, False, True, True)
+                            ped1.IsOnFire = True
                         End If
                     End If
                 End If
-            Next playe
+            Next ped1
 
-            vh = World.GetAllVehicles()
+            vehicles1 = World.GetAllVehicles()
 
-            For Each vhe In vh
-                If Exists(vhe) Then
-                    If Player.Character.Position.DistanceTo(vhe.Position) <= 15 Then
-                        Native.Function.Call("Apply_Force_To_Car", vhe, True, 0.0F, 0.0F, 8.0F, 0.0F, 0.0F, 0.0F, False, False, False, True)
-                        World.AddExplosion(vhe.Position.ToGround(), ExplosionType.Molotov, 5, True, False)
-                        vhe.PetrolTankHealth = -1
+            For Each vehicle1 In vehicles1
+                If Exists(vehicle1) Then
+                    If Player.Character.Position.DistanceTo(vehicle1.Position) <= 15 Then
+                        Native.Function.Call("Apply_Force_To_Car", vehicle1, True, 0.0F, 0.0F, 8.0F, 0.0F, 0.0F, 0.0F, False, False, False, True)
+                        World.AddExplosion(vehicle1.Position.ToGround(), ExplosionType.Molotov, 5, True, False)
+                        vehicle1.PetrolTankHealth = -1
                     End If
                 End If
-            Next vhe
+            Next vehicle1
 
-            obj = World.GetAllObjects()
+            objects1 = World.GetAllObjects()
 
-            For Each objt In obj
-                If Exists(objt) Then
-                    If Player.Character.Position.DistanceTo(objt.Position) <= 15 Then
-                        Native.Function.Call("Apply_Force_To_Object", objt, True, 0.0F, 0.0F, 8.0F, 0.0F, 0.0F, 0.0F, False, False, False, True)
+            For Each object1 In objects1
+                If Exists(object1) Then
+                    If Player.Character.Position.DistanceTo(object1.Position) <= 15 Then
+                        Native.Function.Call("Apply_Force_To_Object", object1, True, 0.0F, 0.0F, 8.0F, 0.0F, 0.0F, 0.0F, False, False, False, True)
                     End If
                 End If
-            Next objt
+            Next object1
 
             Wait(175)
 
-            Dim pe As Ped
-            Dim pedestre As Ped()
+            Dim ped2 As Ped
+            Dim peds2 As Ped()
 
-            Dim ve As Vehicle
-            Dim veh As Vehicle()
+            Dim vehicle2 As Vehicle
+            Dim vehicles2 As Vehicle()
 
-            Dim objet As [Object]
-            Dim ob As [Object]()
+            Dim object2 As [Object]
+            Dim objects2 As [Object]()
 
-            pedestre = World.GetAllPeds()
+            peds2 = World.GetAllPeds()
 
-            For Each pe In pedestre
-                If Exists(pe) AndAlso Not pe.RelationshipGroup = RelationshipGroup.Player Then
-                    If Player.Character.Position.DistanceTo(pe.Position) >= 14 Then
-                        If Player.Character.Position.DistanceTo(pe.Position) < 30 Then
-                            pe.ForceRagdoll(6000)
-                            Native.Function.Call("APPLY_FORCE_TO_PED", pe, True, 0.0F, 0.0F, 7.0F, 0.0F, 0.0F, 0.0F, True, False, True, True)
-                            pe.IsOnFire = True
+            For Each ped2 In peds2
+                If Exists(ped2) AndAlso Not ped2.RelationshipGroup = RelationshipGroup.Player Then
+                    If Player.Character.Position.DistanceTo(ped2.Position) >= 14 Then
+                        If Player.Character.Position.DistanceTo(ped2.Position) < 30 Then
+                            ped2.ForceRagdoll(6000)
+                            Native.Function.Call("APPLY_FORCE_TO_PED", ped2, True, 0.0F, 0.0F, 7.0F, 0.0F, 0.0F, 0.0F, True, False, True, True)
+                            ped2.IsOnFire = True
                         End If
                     End If
                 End If
-            Next pe
+            Next ped2
 
-            veh = World.GetAllVehicles()
+            vehicles2 = World.GetAllVehicles()
 
-            For Each ve In veh
-                If Exists(ve) Then
-                    If Player.Character.Position.DistanceTo(ve.Position) >= 14 Then
-                        If Player.Character.Position.DistanceTo(ve.Position) < 30 Then
-                            Native.Function.Call("Apply_Force_To_Car", ve, True, 0.0F, 0.0F, 7.0F, 0.0F, 0.0F, 0.0F, False, False, False, True)
-                            World.AddExplosion(ve.Position.ToGround(), ExplosionType.Molotov, 5, True, False)
-                            ve.PetrolTankHealth = -1
+            For Each vehicle2 In vehicles2
+                If Exists(vehicle2) Then
+                    If Player.Character.Position.DistanceTo(vehicle2.Position) >= 14 Then
+                        If Player.Character.Position.DistanceTo(vehicle2.Position) < 30 Then
+                            Native.Function.Call("Apply_Force_To_Car", vehicle2, True, 0.0F, 0.0F, 7.0F, 0.0F, 0.0F, 0.0F, False, False, False, True)
+                            World.AddExplosion(vehicle2.Position.ToGround(), ExplosionType.Molotov, 5, True, False)
+                            vehicle2.PetrolTankHealth = -1
                         End If
                     End If
                 End If
-            Next ve
+            Next vehicle2
 
-            ob = World.GetAllObjects()
+            objects2 = World.GetAllObjects()
 
-            For Each objet In ob
-                If Exists(objet) Then
-                    If Player.Character.Position.DistanceTo(objet.Position) >= 14 AndAlso Player.Character.Position.DistanceTo(objet.Position) < 30 Then
-                        Native.Function.Call("Apply_Force_To_Object", objet, True, 0.0F, 0.0F, 7.0F, 0.0F, 0.0F, 0.0F, False, False, False, True)
+            For Each object2 In objects2
+                If Exists(object2) Then
+                    If Player.Character.Position.DistanceTo(object2.Position) >= 14 AndAlso Player.Character.Position.DistanceTo(object2.Position) < 30 Then
+                        Native.Function.Call("Apply_Force_To_Object", object2, True, 0.0F, 0.0F, 7.0F, 0.0F, 0.0F, 0.0F, False, False, False, True)
                     End If
                 End If
-            Next objet
+            Next object2
 
             Wait(175)
 
-            Dim peddy As Ped
-            Dim pedd As Ped()
+            Dim ped3 As Ped
+            Dim peds3 As Ped()
 
-            Dim veicolo As Vehicle
-            Dim v As Vehicle()
+            Dim vehicle3 As Vehicle
+            Dim vehicles3 As Vehicle()
 
-            Dim objectus As [Object]
-            Dim o As [Object]()
+            Dim object3 As [Object]
+            Dim objects3 As [Object]()
 
-            pedd = World.GetAllPeds()
+            peds3 = World.GetAllPeds()
 
-            For Each peddy In pedd
-                If Exists(peddy) AndAlso Not peddy.RelationshipGroup = RelationshipGroup.Player Then
-                    If Player.Character.Position.DistanceTo(peddy.Position) >= 29 Then
-                        If Player.Character.Position.DistanceTo(peddy.Position) < 45 Then
-                            peddy.ForceRagdoll(6000)
-                            Native.Function.Call("APPLY_FORCE_TO_PED", peddy, True, 0.0F, 0.0F, 7.0F, 0.0F, 0.0F, 0.0F, True, False, True, True)
-                            peddy.IsOnFire = True
+            For Each ped3 In peds3
+                If Exists(ped3) AndAlso Not ped3.RelationshipGroup = RelationshipGroup.Player Then
+                    If Player.Character.Position.DistanceTo(ped3.Position) >= 29 Then
+                        If Player.Character.Position.DistanceTo(ped3.Position) < 45 Then
+                            ped3.ForceRagdoll(6000)
+                            Native.Function.Call("APPLY_FORCE_TO_PED", ped3, True, 0.0F, 0.0F, 7.0F, 0.0F, 0.0F, 0.0F, True, False, True, True)
+                            ped3.IsOnFire = True
                         End If
                     End If
                 End If
-            Next peddy
+            Next ped3
 
-            v = World.GetAllVehicles()
+            vehicles3 = World.GetAllVehicles()
 
-            For Each veicolo In v
-                If Exists(veicolo) Then
-                    If Player.Character.Position.DistanceTo(veicolo.Position) >= 29 Then
-                        If Player.Character.Position.DistanceTo(veicolo.Position) < 45 Then
-                            Native.Function.Call("Apply_Force_To_Car", veicolo, True, 0.0F, 0.0F, 7.0F, 0.0F, 0.0F, 0.0F, False, False, False, True)
-                            World.AddExplosion(veicolo.Position.ToGround(), ExplosionType.Molotov, 5, True, False)
-                            veicolo.PetrolTankHealth = -1
+            For Each vehicle3 In vehicles3
+                If Exists(vehicle3) Then
+                    If Player.Character.Position.DistanceTo(vehicle3.Position) >= 29 Then
+                        If Player.Character.Position.DistanceTo(vehicle3.Position) < 45 Then
+                            Native.Function.Call("Apply_Force_To_Car", vehicle3, True, 0.0F, 0.0F, 7.0F, 0.0F, 0.0F, 0.0F, False, False, False, True)
+                            World.AddExplosion(vehicle3.Position.ToGround(), ExplosionType.Molotov, 5, True, False)
+                            vehicle3.PetrolTankHealth = -1
                         End If
                     End If
                 End If
-            Next veicolo
+            Next vehicle3
 
-            o = World.GetAllObjects()
+            objects3 = World.GetAllObjects()
 
-            For Each objectus In o
-                If Exists(objectus) Then
-                    If Player.Character.Position.DistanceTo(objectus.Position) >= 29 AndAlso Player.Character.Position.DistanceTo(objectus.Position) < 45 Then
-                        Native.Function.Call("Apply_Force_To_Object", objectus, True, 0.0F, 0.0F, 7.0F, 0.0F, 0.0F, 0.0F, False, False, False, True)
+            For Each object3 In objects3
+                If Exists(object3) Then
+                    If Player.Character.Position.DistanceTo(object3.Position) >= 29 AndAlso Player.Character.Position.DistanceTo(object3.Position) < 45 Then
+                        Native.Function.Call("Apply_Force_To_Object", object3, True, 0.0F, 0.0F, 7.0F, 0.0F, 0.0F, 0.0F, False, False, False, True)
                     End If
                 End If
-            Next objectus
+            Next object3
 
             Wait(175)
 
-            Dim playing As Ped
-            Dim plahar As Ped()
+            Dim ped4 As Ped
+            Dim peds4 As Ped()
 
-            Dim vex As Vehicle
-            Dim co As Vehicle()
+            Dim vehicle4 As Vehicle
+            Dim vehicles4 As Vehicle()
 
-            Dim objects As [Object]
-            Dim items As [Object]()
-            plahar = World.GetAllPeds()
+            Dim object4 As [Object]
+            Dim objects4 As [Object]()
+            peds4 = World.GetAllPeds()
 
-            For Each playing In plahar
-                If Exists(playing) AndAlso Not playing.RelationshipGroup = RelationshipGroup.Player Then
-                    If Player.Character.Position.DistanceTo(playing.Position) >= 44 Then
-                        If Player.Character.Position.DistanceTo(playing.Position) < 60 Then
-                            playing.ForceRagdoll(6000)
-                            Native.Function.Call("APPLY_FORCE_TO_PED", playing, True, 0.0F, 0.0F, 6.0F, 0.0F, 0.0F, 0.0F, True, False, True, True)
-                            playing.IsOnFire = True
+            For Each ped4 In peds4
+                If Exists(ped4) AndAlso Not ped4.RelationshipGroup = RelationshipGroup.Player Then
+                    If Player.Character.Position.DistanceTo(ped4.Position) >= 44 Then
+                        If Player.Character.Position.DistanceTo(ped4.Position) < 60 Then
+                            ped4.ForceRagdoll(6000)
+                            Native.Function.Call("APPLY_FORCE_TO_PED", ped4, True, 0.0F, 0.0F, 6.0F, 0.0F, 0.0F, 0.0F, True, False, True, True)
+                            ped4.IsOnFire = True
                         End If
                     End If
                 End If
-            Next playing
+            Next ped4
 
-            co = World.GetAllVehicles()
+            vehicles4 = World.GetAllVehicles()
 
-            For Each vex In co
-                If Exists(vex) Then
-                    If Player.Character.Position.DistanceTo(vex.Position) >= 44 Then
-                        If Player.Character.Position.DistanceTo(vex.Position) < 60 Then
-                            Native.Function.Call("Apply_Force_To_Car", vex, True, 0.0F, 0.0F, 6.0F, 0.0F, 0.0F, 0.0F, False, False, False, True)
-                            World.AddExplosion(vex.Position.ToGround(), ExplosionType.Molotov, 5, True, False)
-                            vex.PetrolTankHealth = -1
+            For Each vehicle4 In vehicles4
+                If Exists(vehicle4) Then
+                    If Player.Character.Position.DistanceTo(vehicle4.Position) >= 44 Then
+                        If Player.Character.Position.DistanceTo(vehicle4.Position) < 60 Then
+                            Native.Function.Call("Apply_Force_To_Car", vehicle4, True, 0.0F, 0.0F, 6.0F, 0.0F, 0.0F, 0.0F, False, False, False, True)
+                            World.AddExplosion(vehicle4.Position.ToGround(), ExplosionType.Molotov, 5, True, False)
+                            vehicle4.PetrolTankHealth = -1
                         End If
                     End If
                 End If
-            Next vex
+            Next vehicle4
 
-            items = World.GetAllObjects()
+            objects4 = World.GetAllObjects()
 
-            For Each objects In items
-                If Exists(objects) Then
-                    If Player.Character.Position.DistanceTo(objects.Position) >= 44 AndAlso Player.Character.Position.DistanceTo(objects.Position) < 60 Then
-                        Native.Function.Call("Apply_Force_To_Object", objects, True, 0.0F, 0.0F, 6.0F, 0.0F, 0.0F, 0.0F, False, False, False, True)
+            For Each object4 In objects4
+                If Exists(object4) Then
+                    If Player.Character.Position.DistanceTo(object4.Position) >= 44 AndAlso Player.Character.Position.DistanceTo(object4.Position) < 60 Then
+                        Native.Function.Call("Apply_Force_To_Object", object4, True, 0.0F, 0.0F, 6.0F, 0.0F, 0.0F, 0.0F, False, False, False, True)
                     End If
                 End If
-            Next objects
+            Next object4
 
             Wait(175)
 
-            Dim play As Ped
-            Dim pi As Ped()
+            Dim ped5 As Ped
+            Dim peds5 As Ped()
 
-            Dim vea As Vehicle
-            Dim evea As Vehicle()
+            Dim vehicle5 As Vehicle
+            Dim vehicles5 As Vehicle()
 
-            Dim objeto As [Object]
-            Dim ob4 As [Object]()
-            pi = World.GetAllPeds()
+            Dim object5 As [Object]
+            Dim objects5 As [Object]()
+            peds5 = World.GetAllPeds()
 
-            For Each play In pi
-                If Exists(play) AndAlso Not play.RelationshipGroup = RelationshipGroup.Player Then
-                    If Player.Character.Position.DistanceTo(play.Position) >= 59 Then
-                        If Player.Character.Position.DistanceTo(play.Position) < 75 Then
-                            play.ForceRagdoll(6000)
-                            Native.Function.Call("APPLY_FORCE_TO_PED", play, True, 0.0F, 0.0F, 4.5F, 0.0F, 0.0F, 0.0F, True, False, True, True)
-                            play.isOnFire = True
+            For Each ped5 In peds5
+                If Exists(ped5) AndAlso Not ped5.RelationshipGroup = RelationshipGroup.Player Then
+                    If Player.Character.Position.DistanceTo(ped5.Position) >= 59 Then
+                        If Player.Character.Position.DistanceTo(ped5.Position) < 75 Then
+                            ped5.ForceRagdoll(6000)
+                            Native.Function.Call("APPLY_FORCE_TO_PED", ped5, True, 0.0F, 0.0F, 4.5F, 0.0F, 0.0F, 0.0F, True, False, True, True)
+                            ped5.isOnFire = True
                         End If
                     End If
                 End If
-            Next play
+            Next ped5
 
-            evea = World.GetAllVehicles()
+            vehicles5 = World.GetAllVehicles()
 
-            For Each vea In evea
-                If Exists(vea) Then
-                    If Player.Character.Position.DistanceTo(vea.Position) >= 59 Then
-                        If Player.Character.Position.DistanceTo(vea.Position) < 75 Then
+            For Each vehicle5 In vehicles5
+                If Exists(vehicle5) Then
+                    If Player.Character.Position.DistanceTo(vehicle5.Position) >= 59 Then
+                        If Player.Character.Position.DistanceTo(vehicle5.Position) < 75 Then
 
-                            Native.Function.Call("Apply_Force_To_Car", vea, True, 0.0F, 0.0F, 4.5F, 0.0F, 0.0F, 0.0F, False, False, False, True)
-                            World.AddExplosion(vea.Position.ToGround(), ExplosionType.Molotov, 5, True, False)
-                            vea.PetrolTankHealth = -1
+                            Native.Function.Call("Apply_Force_To_Car", vehicle5, True, 0.0F, 0.0F, 4.5F, 0.0F, 0.0F, 0.0F, False, False, False, True)
+                            World.AddExplosion(vehicle5.Position.ToGround(), ExplosionType.Molotov, 5, True, False)
+                            vehicle5.PetrolTankHealth = -1
 
                         End If
                     End If
                 End If
-            Next vea
+            Next vehicle5
 
-            ob4 = World.GetAllObjects()
+            objects5 = World.GetAllObjects()
 
-            For Each objeto In ob4
-                If Exists(objeto) Then
-                    If Player.Character.Position.DistanceTo(objeto.Position) >= 59 AndAlso Player.Character.Position.DistanceTo(objeto.Position) < 75 Then
-                        Native.Function.Call("Apply_Force_To_Object", objeto, True, 0.0F, 0.0F, 4.5F, 0.0F, 0.0F, 0.0F, False, False, False, True)
+            For Each object5 In objects5
+                If Exists(object5) Then
+                    If Player.Character.Position.DistanceTo(object5.Position) >= 59 AndAlso Player.Character.Position.DistanceTo(object5.Position) < 75 Then
+                        Native.Function.Call("Apply_Force_To_Object", object5, True, 0.0F, 0.0F, 4.5F, 0.0F, 0.0F, 0.0F, False, False, False, True)
                     End If
                 End If
-            Next objeto
+            Next object5
 
             Wait(175)
 
-            Dim player5 As Ped
-            Dim players5 As Ped()
+            Dim ped6 As Ped
+            Dim peds6 As Ped()
 
-            Dim veha As Vehicle
-            Dim v5 As Vehicle()
+            Dim vehicle6 As Vehicle
+            Dim vehicles6 As Vehicle()
 
-            Dim objet10 As [Object]
-            Dim ob5 As [Object]()
-            players5 = World.GetAllPeds()
+            Dim object6 As [Object]
+            Dim objects6 As [Object]()
+            peds6 = World.GetAllPeds()
 
-            For Each player5 In players5
-                If Exists(player5) AndAlso Not player5.RelationshipGroup = RelationshipGroup.Player Then
-                    If Player.Character.Position.DistanceTo(player5.Position) >= 74 Then
-                        If Player.Character.Position.DistanceTo(player5.Position) < 90 Then
-                            player5.ForceRagdoll(6000)
-                            Native.Function.Call("APPLY_FORCE_TO_PED", player5, True, 0.0F, 0.0F, 2.0F, 0.0F, 0.0F, 0.0F, True, False, True, True)
-                            player5.isOnFire = True
+            For Each ped6 In peds6
+                If Exists(ped6) AndAlso Not ped6.RelationshipGroup = RelationshipGroup.Player Then
+                    If Player.Character.Position.DistanceTo(ped6.Position) >= 74 Then
+                        If Player.Character.Position.DistanceTo(ped6.Position) < 90 Then
+                            ped6.ForceRagdoll(6000)
+                            Native.Function.Call("APPLY_FORCE_TO_PED", ped6, True, 0.0F, 0.0F, 2.0F, 0.0F, 0.0F, 0.0F, True, False, True, True)
+                            ped6.isOnFire = True
                         End If
                     End If
                 End If
-            Next player5
+            Next ped6
 
-            v5 = World.GetAllVehicles()
+            vehicles6 = World.GetAllVehicles()
 
-            For Each veha In v5
-                If Exists(veha) Then
-                    If Player.Character.Position.DistanceTo(veha.Position) >= 74 Then
+            For Each vehicle6 In vehicles6
+                If Exists(vehicle6) Then
+                    If Player.Character.Position.DistanceTo(vehicle6.Position) >= 74 Then
 
-                        If Player.Character.Position.DistanceTo(veha.Position) < 90 Then
+                        If Player.Character.Position.DistanceTo(vehicle6.Position) < 90 Then
 
-                            Native.Function.Call("Apply_Force_To_Car", veha, True, 0.0F, 0.0F, 2.0F, 0.0F, 0.0F, 0.0F, False, False, False, True)
-                            World.AddExplosion(veha.Position.ToGround(), ExplosionType.Molotov, 5, True, False)
-                            veha.PetrolTankHealth = -1
+                            Native.Function.Call("Apply_Force_To_Car", vehicle6, True, 0.0F, 0.0F, 2.0F, 0.0F, 0.0F, 0.0F, False, False, False, True)
+                            World.AddExplosion(vehicle6.Position.ToGround(), ExplosionType.Molotov, 5, True, False)
+                            vehicle6.PetrolTankHealth = -1
                         End If
                     End If
                 End If
-            Next veha
+            Next vehicle6
 
-            ob5 = World.GetAllObjects()
+            objects6 = World.GetAllObjects()
 
-            For Each objet10 In ob5
-                If Exists(objet10) Then
-                    If Player.Character.Position.DistanceTo(objet10.Position) >= 74 AndAlso Player.Character.Position.DistanceTo(objet10.Position) < 90 Then
-                        Native.Function.Call("Apply_Force_To_Object", objet10, True, 0.0F, 0.0F, 2.0F, 0.0F, 0.0F, 0.0F, False, False, False, True)
+            For Each object6 In objects6
+                If Exists(object6) Then
+                    If Player.Character.Position.DistanceTo(object6.Position) >= 74 AndAlso Player.Character.Position.DistanceTo(object6.Position) < 90 Then
+                        Native.Function.Call("Apply_Force_To_Object", object6, True, 0.0F, 0.0F, 2.0F, 0.0F, 0.0F, 0.0F, False, False, False, True)
                     End If
                 End If
-            Next objet10
+            Next object6
 
             Player.Character.MakeProofTo(False, False, False, False, False)
         End If
