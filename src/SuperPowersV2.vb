@@ -274,10 +274,10 @@ Public Class SuperPowersV2
                 dmg = 0
 
                 Dim objects() As [Object] = World.GetAllObjects()
-                Dim foward As Vector3 = Game.CurrentCamera.Direction
-                Dim ViewFrontPoint As Vector3 = Player.Character.Position + foward
-                Dim smashWindowNearPoint As Vector3 = Player.Character.Position + foward * 8
-                Dim smashWindowFarPoint As Vector3 = Player.Character.Position + foward * 20
+                Dim forward As Vector3 = Game.CurrentCamera.Direction
+                Dim ViewFrontPoint As Vector3 = Player.Character.Position + forward
+                Dim smashWindowNearPoint As Vector3 = Player.Character.Position + forward * 8
+                Dim smashWindowFarPoint As Vector3 = Player.Character.Position + forward * 20
 
                 If Exists(ownVehicle) Then
                     Wait(waitTime)
@@ -299,17 +299,17 @@ Public Class SuperPowersV2
                             Return
                         End If
                     End If
-                    foward = Player.Character.Direction
+                    forward = Player.Character.Direction
                 End If
                 PlaySound(".\Scripts\SuperPowers\fdr2.wav")
                 Dim effPos As Vector3 = Player.Character.Position
-                effPos += foward
-                Dim vehicles() As Vehicle = World.GetVehicles(effPos + foward * radius, radius)
+                effPos += forward
+                Dim vehicles() As Vehicle = World.GetVehicles(effPos + forward * radius, radius)
                 Dim effect As Integer = Native.Function.Call(Of Integer)("START_PTFX_ON_PED_BONE", "bang_dusty", Player.Character, 0, 1.0, 0, 0, 0, 0, 1205, 1.0 * force)
                 effectAlpha = 100
                 Dim target As Ped = Nothing
                 Dim veh As Vehicle
-                Dim particulla As [Object]
+                Dim nearbyObject As [Object]
                 Dim nearbyPed As Ped
                 Dim car As Vehicle
                 For Each veh In vehicles
@@ -319,7 +319,7 @@ Public Class SuperPowersV2
 
                             If dmg < 1 Then dmg = 1
 
-                            veh.ApplyForce(Vector3.WorldUp * 2 + foward * dmg, Vector3.WorldUp)
+                            veh.ApplyForce(Vector3.WorldUp * 2 + forward * dmg, Vector3.WorldUp)
 
                             If (effPos.DistanceTo(veh.Position) < 10) Then
                                 Native.Function.Call("SMASH_CAR_WINDOW", veh, 0)
@@ -342,7 +342,7 @@ Public Class SuperPowersV2
                         End If
                     End If
                 Next veh
-                Dim peds() As Ped = World.GetPeds(effPos + foward * radius, radius)
+                Dim peds() As Ped = World.GetPeds(effPos + forward * radius, radius)
                 For Each nearbyPed In peds
                     If Exists(nearbyPed) AndAlso nearbyPed <> Player.Character AndAlso Not nearbyPed.isSittingInVehicle() Then
                         If (nearbyPed.Position.DistanceTo(ViewFrontPoint) <= 6) OrElse (nearbyPed.Position.DistanceTo(smashWindowNearPoint) <= 8) OrElse (nearbyPed.Position.DistanceTo(smashWindowFarPoint) <= 26) Then
@@ -359,26 +359,26 @@ Public Class SuperPowersV2
 
                             If dmg < 1 Then dmg = 1
 
-                            nearbyPed.Velocity += (Vector3.WorldUp / 4 + foward) * dmg
+                            nearbyPed.Velocity += (Vector3.WorldUp / 4 + forward) * dmg
                             nearbyPed.ApplyForce(Vector3.WorldUp, Vector3.WorldUp)
                             nearbyPed.Task.FleeFromChar(Player.Character, False, 5000)
                         End If
                     End If
                 Next nearbyPed
-                For Each particulla In objects
-                    If Exists(particulla) Then
-                        If (particulla.Position.DistanceTo(effPos + foward * radius) < radius) Then
-                            If Native.Function.Call(Of Boolean)("IS_OBJECT_ON_SCREEN", particulla) Then
-                                dmg = radius - effPos.DistanceTo(particulla.Position)
+                For Each nearbyObject In objects
+                    If Exists(nearbyObject) Then
+                        If (nearbyObject.Position.DistanceTo(effPos + forward * radius) < radius) Then
+                            If Native.Function.Call(Of Boolean)("IS_OBJECT_ON_SCREEN", nearbyObject) Then
+                                dmg = radius - effPos.DistanceTo(nearbyObject.Position)
 
                                 If dmg < 1 Then dmg = 1
 
-                                particulla.Detach()
-                                particulla.ApplyForce(Vector3.WorldUp * 2 + foward * dmg, Vector3.WorldUp)
+                                nearbyObject.Detach()
+                                nearbyObject.ApplyForce(Vector3.WorldUp * 2 + forward * dmg, Vector3.WorldUp)
                             End If
                         End If
                     End If
-                Next particulla
+                Next nearbyObject
                 Wait(200)
                 For Each nearbyPed In peds
                     If Exists(nearbyPed) AndAlso nearbyPed <> Player.Character AndAlso Not nearbyPed.isSittingInVehicle() Then
