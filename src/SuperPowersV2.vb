@@ -30,7 +30,7 @@ Public Class SuperPowersV2
     Dim bFlightModeOn As Boolean = False
     Dim speed As Double = 1
     Dim PedModel As Model = ReadIniString("Skin Name", "HotKeys", "none")
-    Dim aSet As New AnimationSet("melee_counters")
+    Dim animSetMelee As New AnimationSet("melee_counters")
     Dim iniFile As String = ".\Scripts\Super PowersV2.ini"
     Private Sub msg(ByVal sMsg As String, ByVal time As Integer)
         Native.Function.Call("PRINT_STRING_WITH_LITERAL_STRING_NOW", "STRING", sMsg, time, 1)
@@ -290,7 +290,7 @@ Public Class SuperPowersV2
                     If Exists(Game.DefaultCamera) Then
                         Player.Character.Heading = Game.CurrentCamera.Heading
 
-                        Player.Character.Animation.Play(aSet, "dodge_back", 1)
+                        Player.Character.Animation.Play(animSetMelee, "dodge_back", 1)
                         Wait(1000)
 
                         If Player.Character.isRagdoll Then
