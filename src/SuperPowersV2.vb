@@ -148,7 +148,7 @@ Public Class SuperPowersV2
                     Wait(1000)
                 Else
                     msg("Flight OFF", 3000)
-                    playLandAnim4()
+                    clearTasksAndPlayLandAnim()
                     myFlyingVehicle.Delete()
                 End If
             End If
@@ -882,9 +882,9 @@ Public Class SuperPowersV2
         Wait(5)
         Player.Character.ApplyForce(Vector3.WorldDown * 50)
         Wait(5)
-        playLandAnim3()
+        playLandAnimForHeight()
     End Sub
-    Private Sub playLandAnim2()
+    Private Sub playLandSafeAnim()
         speed = 0
         If Player.Character.Animation.isPlaying(animSetFlight, "full_brake_for_landing") AndAlso Player.Character.HeightAboveGround < 2 Then
             Player.Character.Task.PlayAnimation(animSetFlight, "land_safe", 10, AnimationFlags.Unknown01)
@@ -894,15 +894,15 @@ Public Class SuperPowersV2
             Player.Character.Task.ClearAllImmediately()
         End If
     End Sub
-    Private Sub playLandAnim3()
+    Private Sub playLandAnimForHeight()
         If Player.Character.HeightAboveGround < 2 Then
-            playLandAnim2()
+            playLandSafeAnim()
         End If
         If Player.Character.HeightAboveGround > 2 Then
             playLandAnim()
         End If
     End Sub
-    Private Sub playLandAnim4()
+    Private Sub clearTasksAndPlayLandAnim()
         Player.Character.Task.ClearAllImmediately()
         playLandAnim()
     End Sub
